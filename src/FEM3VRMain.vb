@@ -1,0 +1,3 @@
+Public Class FEM3VRMain
+
+End Class

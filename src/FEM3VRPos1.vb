@@ -1,0 +1,3 @@
+Public Class FEM3VRPos1
+
+End Class

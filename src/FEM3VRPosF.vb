@@ -1,0 +1,3 @@
+Public Class FEM3VRPosF
+
+End Class
