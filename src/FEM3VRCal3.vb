@@ -2183,7 +2183,6 @@ Public Class FEM3VRCal3
                                 RKmatrix(kt - 1) = RKmatrix(kt) : Jcolnum(kt - 1) = Jcolnum(kt)
                             Next kt
                         End If
-                        If nx - 1 <= j2 Then Exit For
                         For kal = j2 + 1 To nx - 1
                             For kt = Krowpos(kal) To Krowpos(kal + 1) - 1
                                 RKmatrix(kt - 1) = RKmatrix(kt) : Jcolnum(kt - 1) = Jcolnum(kt)
@@ -2615,7 +2614,7 @@ Public Class FEM3VRCal3
                             TfD(Seff) = TfD(Seff) + renn2 * TF(j1)
                             If j1 < 3 Then
                                 For kc = j1 + 1 To 3
-                                    K3 = knode2 + kc - 1 : knod2 = Lcomp(K3)
+                                    K3 = knode2 + kc - j1 : knod2 = Lcomp(K3)
                                     If 0 < knod2 Then
                                         StoreIndex(knod2, Seff, K3)
                                         Tk(K3) = Tk(K3) - TProt(j1) * cosspr(kc)
@@ -2635,7 +2634,7 @@ Public Class FEM3VRCal3
                                 For kc = 1 To 3
                                     K3 = nodess + kc : knod2 = Lcomp(K3)
                                     If 0 < knod2 Then
-                                        StoreIndex(Seff, knod2, K3) : Tk(K3) = Tk(K3) + TProt(j1) * cosspr(kc)
+                                        StoreIndex(knod2, Seff, K3) : Tk(K3) = Tk(K3) + TProt(j1) * cosspr(kc)
                                     End If
                                 Next kc
                             End If

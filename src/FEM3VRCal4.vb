@@ -1155,7 +1155,7 @@ Public Class FEM3VRCal4
                     NS = NS + 1
                 End If
             Next I
-            ' MatReduct shifts only part of Lcomp, so after any removal all Nall addresses are
+            ' After any removal all Nall addresses are
             ' renumbered consecutively.
             If NS > 0 Then  'Lcomp()の再設定を実行
                 NS = 0
@@ -1557,9 +1557,7 @@ Public Class FEM3VRCal4
         Dim IC, J, IR, NZ, KI, KA, KB, JH As Integer
 
         IR = Lcomp(i)
-        ' Only addresses 1..nx of Lcomp are shifted here. InitialSet1 renumbers all Nall addresses
-        ' afterwards.
-        For IC = 1 To nx
+        For IC = 1 To Nall
             If Lcomp(IC) > IR Then Lcomp(IC) = Lcomp(IC) - 1  '再設定
         Next IC
         Lcomp(i) = 0   '変数番号ｉを未使用に設定
@@ -2276,7 +2274,7 @@ Public Class FEM3VRCal4
                             TfD(IW) = TfD(IW) + s * Fs(J)
                             If J < 3 Then
                                 For KI = (J + 1) To 3
-                                    KJ = [IF] + KI - 1
+                                    KJ = [IF] + KI - J
                                     J1 = Lcomp(KJ)
                                     If J1 > 0 Then
                                         ID = Idiag(J1) - J1 + IW  '下三角列成分
