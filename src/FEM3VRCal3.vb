@@ -894,7 +894,7 @@ Public Class FEM3VRCal3
                                 Cmatb(kx) = Cmatb(kx) + crr * dcos(j1)
                             End If
                         Next j1
-                        For j1 = nu2 To 3
+                        For j1 = 1 To 3
                             K4 = CInt(cnod(j1))
                             If 0 < K4 Then
                                 If K3 > K4 Then

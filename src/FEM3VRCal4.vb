@@ -412,7 +412,7 @@ Public Class FEM3VRCal4
                                 Cmatb(JH) = Cmatb(JH) + TD12 * TC(KB)
                             End If
                         Next KB
-                        For KB = KA To 3
+                        For KB = 1 To 3
                             KC = Kcod(KB)
                             If KC > 0 Then
                                 TD = TD12 * TC(KB)

@@ -6,7 +6,7 @@
 Public Class CalcTests
 
     Private Shared ReadOnly ExDir As String = Path.GetFullPath(Path.Combine(AppContext.BaseDirectory, "../../../../examples"))
-    Private Shared ReadOnly WorkDir As String = Path.Combine(Path.GetTempPath(), "FEM3VRCalcTests")
+    Private Shared ReadOnly WorkDir As String = Path.Combine(Path.GetTempPath(), "FEM3VRCalcTests" & Diagnostics.Process.GetCurrentProcess().Id)
 
     '局所節点1～20の自然座標（構造データの節点番号＝局所節点番号）
     Private Shared ReadOnly Corner(,) As Integer = {
@@ -208,19 +208,40 @@ Public Class CalcTests
         Next
     End Sub
 
+    ''' <summary>
+    ''' 周波数応答（KAnal 1）とダンパーの手計算：上の要素の角節点1～8（質量 m）に接地ばね k0 = m(2π)²（固有振動数 1 Hz）、
+    ''' 節点7→1 に対角線方向 n のダンパー c。節点7に n 方向の力 F sin ωt（0.4 Hz）なら、和 u7+u1 は減衰なしで
+    ''' F/a（a = k0 - mω²）、差 u7-u1 は F/(a + i・2cω)。δX の最大は |和 + 差|/(2√3)
+    ''' </summary>
+    <Theory>
+    <InlineData(0)>
+    <InlineData(1)>
+    <InlineData(2)>
+    Public Sub DamperFrequencyResponseGivesHandAmplitude(ByVal solver As Integer)
+        Const m As Double = 7 / 248.0, w As Double = 2 * Math.PI * 0.4, c As Double = 0.18621
+        Dim k0 As Double = m * 4 * Math.PI ^ 2
+        Dim d As New InputData With {.KAnal = 1, .KindVEqua = 1, .KindDamp = 1, .Mat = "1E-06, 0, 9.8", .Freqs = "0.4,40,40,0.001"}
+        For k = 1 To 20
+            If k > 8 Then d.BoundP.Add($"{k}, 1, 1, 1, 0, 0, 0") Else d.Spring.Add($"{k}, 0, {k0}, {k0}, {k0}, 0, 0, 0")
+        Next
+        d.Damp.Add($"7, 1, 0, 0, 0, {c}")
+        d.VibPoint(0) = "7, 1, 1, 1"
+        d.VibData.Clear()
+        d.VibData.AddRange({"0.57735, 0", "0.57735, 0", "0.57735, 0"})
+        Dim rep() As String = RunMain(d.Write("damper"), solver)
+        Assert.Equal(m, RMmatrix(1), 6)
+        Dim a As Double = k0 - m * w * w, b As Double = 2 * c * w
+        Dim re As Double = 1 / a + a / (a * a + b * b), im As Double = -b / (a * a + b * b)
+        File.AppendAllText("/tmp/calc-dbg.txt", "D" & solver & " " & MaxValue(rep, "δX") & " " & Math.Sqrt(re * re + im * im) / 2 & vbLf)
+        Assert.Equal(Math.Sqrt((re * re + im * im) / 12), Math.Abs(MaxValue(rep, "δX")), 3)
+    End Sub
+
     <Fact>
     Public Sub Scratch()
-        Dim d As New InputData With {.KindSLoad = 1, .Struct = "beam-struct.dat", .Mat = "2E+11, 0, 77000"}
-        d.BoundS.Add("1, 5, 1, 1, 1, 0, 0, 0")
-        d.BoundS.Add("4, 6, 1, 0, 0, 0.001, 0, 0")
-        d.VibPoint(0) = "25, 1, 0, 1"
-        d.VibData(0) = "0, 10000, 10000" : d.VibData(1) = "1, 10000, 10000"
-        d.Times = "0.0005,0.0001,1,1"
-        Dim f As String = d.Write("bar-dd")
-        For solver = 0 To 2
-            Dim r2() As String = RunMain(f, solver)
-            File.AppendAllText("/tmp/calc-dbg.txt", solver & " " & MaxValue(r2, "δX") & " " & MaxValue(r2, "δZ") & " " & String.Join(" ", FirstDisp(r2, 26)) & vbLf)
-        Next
+        Dim d As New InputData With {.Mat = "1E-06, 0, 9.8"}
+        DfileInputU(d.Write("mass")) : Dfile2InputU(Path.Combine(WorkDir, "mass-s.dat"))
+        KindSolver = 0 : VibDataPrep()
+        File.AppendAllText("/tmp/calc-dbg.txt", String.Join(" ", RMmatrix) & vbLf)
     End Sub
 
 End Class
