@@ -1237,7 +1237,7 @@ Public Class FEM3VRCal4
 
     ''' <summary>
     ''' Builds the skyline profile row by row in renumbered node order. For node KR it finds the
-    ''' lowest renumbered node KD sharing an element or a spring with it, and K3, the first equation
+    ''' lowest renumbered node KD sharing an element, a spring or a damper with it, and K3, the first equation
     ''' number from KD onwards. Each free equation K of KR then stores K-K3+1 entries. Example: if
     ''' K3 = 4 and K = 10, column 10 holds rows 4..10 and Idiag(10) = Idiag(9) + 7. Idiag grows
     ''' cumulatively only because Lcomp numbers rise with KR.
@@ -1289,11 +1289,10 @@ Public Class FEM3VRCal4
                     End If
                 Next K1
 
-                'ばね要素から検索
-                If Nspring > 0 Then
-                    For J1 = 1 To Nspring  '取り出し
-                        I = KPspring(J1, 1)
-                        J = KPspring(J1, 2)
+                'ばね要素とダンパーから検索
+                If Nspring + Ndamp > 0 Then
+                    For J1 = 1 To Nspring + Ndamp  '取り出し
+                        If J1 <= Nspring Then I = KPspring(J1, 1) : J = KPspring(J1, 2) Else I = KPdamp(J1 - Nspring, 1) : J = KPdamp(J1 - Nspring, 2)
                         If I = KV Then
                             If J > 0 Then
                                 K = Kcomp(J)

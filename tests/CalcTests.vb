@@ -236,12 +236,22 @@ Public Class CalcTests
         Assert.Equal(Math.Sqrt((re * re + im * im) / 12), Math.Abs(MaxValue(rep, "δX")), 3)
     End Sub
 
+    ''' <summary>
+    ''' 要素でつながらない節点間（梁の節点9と56）のダンパーも、ICCG とスカイライン法で同じ応答になる（CG はこの系を Neff 回の反復で解き切れない）
+    ''' </summary>
     <Fact>
-    Public Sub Scratch()
-        Dim d As New InputData With {.Mat = "1E-06, 0, 9.8"}
-        DfileInputU(d.Write("mass")) : Dfile2InputU(Path.Combine(WorkDir, "mass-s.dat"))
-        KindSolver = 0 : VibDataPrep()
-        File.AppendAllText("/tmp/calc-dbg.txt", String.Join(" ", RMmatrix) & vbLf)
+    Public Sub DamperAcrossElementsGivesSameResponseInBothForms()
+        Directory.CreateDirectory(WorkDir)
+        File.Copy(Path.Combine(ExDir, "beam-struct.dat"), Path.Combine(WorkDir, "beam-struct.dat"), True)
+        Dim d As New InputData With {.KindVEqua = 1, .KindDamp = 1, .Struct = "beam-struct.dat", .Mat = "2.05E+11, 0.3, 77000", .Times = "0.006,0.0005,10,2"}
+        d.BoundS.Add("1, 5, 1, 1, 1, 0, 0, 0")
+        d.Damp.Add("9, 56, 0, 0, 0, 2000")
+        d.VibPoint(0) = "55, 0, 0, 1"
+        d.VibData.Clear()
+        d.VibData.AddRange({"0, 0", "1, -1000", "2, 0"})
+        Dim f As String = d.Write("beam-damper")
+        Dim z3 As Single = MaxValue(RunMain(f, 1), "δZ"), z4 As Single = MaxValue(RunMain(f, 2), "δZ")
+        Assert.Equal(z3, z4, 9)
     End Sub
 
 End Class
