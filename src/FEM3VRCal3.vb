@@ -1214,6 +1214,7 @@ Public Class FEM3VRCal3
             If ie = 0 Then
                 MsgBox("座標位置荷重の座標が構造外にあります！", , "データエラー")
                 Close()
+                Exit Sub
             End If
             For j2 = 1 To knode
                 kd = NNelem(ie, j2)

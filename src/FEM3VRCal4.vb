@@ -633,6 +633,7 @@ Public Class FEM3VRCal4
             If ie = 0 Then
                 MsgBox("座標位置荷重の座標が構造外にあります！", , "データエラー")
                 Close()
+                Exit Sub
             End If
             For J = 1 To N    '要素の節点番号
                 K = NNelem(ie, J)    '節点番号

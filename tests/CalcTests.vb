@@ -68,28 +68,41 @@ Public Class CalcTests
         End Sub
     End Class
 
+    '計算中に開いたメッセージボックスの見出しと、フォームで起きた例外の名前
+    Private Shared ReadOnly Dialogs As New List(Of String)
+
+    Shared Sub New()
+        AddHandler Application.ThreadException, Sub(o, e) Dialogs.Add(e.Exception.GetType().Name)
+    End Sub
+
     '開始フォームで入力データファイル f を解法 solver（0:CG 1:ICCG 2:スカイライン）で計算し、結果ファイルの行を返す
-    Private Shared Function RunMain(ByVal f As String, ByVal solver As Integer) As String()
+    Private Shared Function RunMain(ByVal f As String, ByVal solver As Integer, Optional ByVal finish As Integer = 1) As String()
         Dim fm As New FEM3VRMain
-        KindBatch = 1 : Kfinish = 0
+        Dim tm As New System.Windows.Forms.Timer With {.Interval = 200}
+        AddHandler tm.Tick, AddressOf AnswerDialogs
+        KindBatch = 1 : Kfinish = 0 : Dialogs.Clear()
         fm.Show()
         fm.TextBox1.Text = f
         fm.ComboBox1.SelectedIndex = solver
-        Dim tm As New System.Windows.Forms.Timer With {.Interval = 500}
-        AddHandler tm.Tick, Sub()
-                                For Each f2 As Form In Application.OpenForms.Cast(Of Form)().ToList()
-                                    File.AppendAllText("/tmp/calc-dbg.txt", f2.GetType().Name & ":" & f2.Text & ":" & String.Join("|", f2.Controls.Cast(Of Control)().Select(Function(c) c.Text)) & ":" & String.Join("|", f2.GetType().GetFields(Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Where(Function(x) x.FieldType Is GetType(String)).Select(Function(x) x.Name & "=" & CStr(x.GetValue(f2)))) & vbLf)
-                                    If f2.GetType().Namespace <> "FEM3VibRes" Then f2.Close()
-                                Next
-                            End Sub
         tm.Start()
-        AddHandler Application.ThreadException, Sub(o, ev) File.AppendAllText("/tmp/calc-dbg.txt", "EXC " & ev.Exception.ToString() & vbLf)
         fm.Button2.PerformClick()
         tm.Stop()
         fm.Close()
-        Assert.Equal(1, Kfinish)
+        Assert.Equal(finish, Kfinish)
+        If finish = 0 Then Return Nothing
         Return File.ReadAllLines(Path.ChangeExtension(f, ".rep"))
     End Function
+
+    'このプログラムのフォームでないもの（メッセージボックス）を、見出しを記録して閉じる
+    Private Shared Sub AnswerDialogs(ByVal sender As Object, ByVal e As EventArgs)
+        Dim fs As New List(Of Form)
+        For Each f As Form In Application.OpenForms
+            If f.GetType().Assembly IsNot GetType(FEM3VRMain).Assembly Then fs.Add(f)
+        Next
+        For Each f In fs
+            Dialogs.Add(f.Text) : f.Close()
+        Next
+    End Sub
 
     '最大値表の項目 name（δX など）の最大値と時間
     Private Shared Function MaxValue(ByVal rep() As String, ByVal name As String, Optional ByRef t As Single = 0) As Single
@@ -252,6 +265,19 @@ Public Class CalcTests
         Dim f As String = d.Write("beam-damper")
         Dim z3 As Single = MaxValue(RunMain(f, 1), "δZ"), z4 As Single = MaxValue(RunMain(f, 2), "δZ")
         Assert.Equal(z3, z4, 9)
+    End Sub
+
+    ''' <summary>構造の外にある座標位置荷重はメッセージで知らせ、End に至らない</summary>
+    <Theory>
+    <InlineData(0)>
+    <InlineData(2)>
+    Public Sub LoadPointOutsideIsReported(ByVal solver As Integer)
+        Dim d As New InputData With {.KindSLoad = 1, .Mat = "100, 0, 9.8", .Times = "0.02,0.01,1,1"}
+        d.BoundS.Add("1, 5, 1, 1, 1, 0, 0, 0")
+        d.ForceA.Add("5, 0.5, 0.5, 0, 0, -1")
+        d.VibPoint(0) = "7, 0, 0, 1"
+        RunMain(d.Write("outside"), solver, 0)
+        Assert.Equal("データエラー", Dialogs(0))
     End Sub
 
 End Class
