@@ -2348,7 +2348,7 @@ Public Class FEM3VRCal4
         '           KindElem,Kcomp(),Lcomp(),DataMat(,),D(,)
         '           Tr(,),Sgaus(),Npoint,Nstress,Eu()
         '＜出力＞    Nw(),Tp(,)
-        Dim I, J, K, N, KK, K2, I1, IA, JC As Integer
+        Dim I, J, K, N, KK, K2, KM, I1, IA, JC As Integer
         Dim CONT, NX, NG As Integer
         Dim E, rnu As Single
         Dim TP1 As Single
@@ -2389,7 +2389,7 @@ Public Class FEM3VRCal4
                 Next I1
             Next N
             'ガウス点の応力の計算
-            Call ElemMatrix(J, JC, K2, E, rnu)
+            Call ElemMatrix(J, JC, KM, E, rnu)
             'ガウス点の応力を節点へ内挿
             For N = 1 To NX
                 For I = 1 To Nstress

@@ -18,6 +18,7 @@ Public Class CalcTests
     Private Class InputData
         Public KAnal, KindSLoad, KindVEqua, KindDamp, KindLvib, Kbfree As Integer
         Public Times As String = "0.001,0.0005,1,1", Freqs As String = "0,0,0,0"
+        '材料（E、ν、単位体積重量）は | で区切って並べる
         Public Lx As Single = 1, Mat As String = "1E+06, 0, 9.8", Damping As String = "0,0"
         Public Body As String = "0|0,0,-1|0|0|9.8"
         Public Struct As String = ""   '構造データ（空なら Lx×1×1 の要素1個を書く）
@@ -42,8 +43,11 @@ Public Class CalcTests
                 "解析種類," & KAnal, "静荷重," & KindSLoad, "振動方程式," & KindVEqua, "減衰," & KindDamp, "振動外力," & KindLvib, "拘束の扱い," & Kbfree,
                 "＜一般応答の条件＞", "計算打切り時間," & t(0), "計算時間間隔," & t(1), "振動外力時間間隔の倍率," & t(2), "出力時間間隔の倍率," & t(3),
                 "＜周波数応答の条件＞", "振動数," & q(0), "１周期分割数," & q(1), "最大繰返し数," & q(2), "収束判定誤差比率," & q(3),
-                "＜材料データ＞", "材料数,1", "材料番号、ヤング係数、ポアソン比、単位体積重量", "1, " & Mat,
+                "＜材料データ＞", "材料数," & Mat.Split("|"c).Length, "材料番号、ヤング係数、ポアソン比、単位体積重量",
                 "＜減衰データ＞", "質量比例係数," & Damping.Split(","c)(0), "剛性比例係数," & Damping.Split(","c)(1)}
+            For k = 1 To Mat.Split("|"c).Length
+                s.Insert(s.IndexOf("＜減衰データ＞"), k & ", " & Mat.Split("|"c)(k - 1))
+            Next
             Section(s, "＜節点境界条件＞", BoundP)
             Section(s, "＜面境界条件＞", BoundS)
             Section(s, "＜節点荷重＞", Force)
@@ -278,6 +282,31 @@ Public Class CalcTests
         d.VibPoint(0) = "7, 0, 0, 1"
         RunMain(d.Write("outside"), solver, 0)
         Assert.Equal("データエラー", Dialogs(0))
+    End Sub
+
+    ''' <summary>
+    ''' 材料の違う要素の応力：離れた2個の立方体（要素1：材料1 E、節点21～40、要素2：材料3 2E、節点1～20）を
+    ''' X=0 面で固定し、X=1 面に引張の面圧 p、2p（ν=0）。σx は要素ごとに p と 2p
+    ''' </summary>
+    <Fact>
+    Public Sub StressUsesEachElementsMaterial()
+        Dim s As New List(Of String) From {"＜＜3D構造データ＞＞", "2 cubes", "要素の種類,0", "＜節点データ＞", "節点数,40", "節点番号、X座標、Y座標、Z座標"}
+        Dim nodes As String = ""
+        For e = 1 To 2
+            For k = 0 To 19
+                s.Add($"{If(e = 1, 21 + k, If(k = 19, 1, k + 2))}, {(Corner(k, 0) + 1) / 2}, {(Corner(k, 1) + 1) / 2 + 2 * (e - 1)}, {(Corner(k, 2) + 1) / 2}")
+            Next
+        Next
+        s.AddRange({"＜要素データ＞", "要素数,2", "要素番号、材料番号、節点番号1～20",
+                    "1, 1, " & String.Join(", ", Enumerable.Range(21, 20)), "2, 3, " & String.Join(", ", Enumerable.Range(2, 19)) & ", 1", "END"})
+        Directory.CreateDirectory(WorkDir)
+        File.WriteAllLines(Path.Combine(WorkDir, "cubes-s.dat"), s)
+        Dim d As New InputData With {.KindSLoad = 1, .Struct = "cubes-s.dat", .Mat = "1E+05, 0, 9.8|1E+05, 0, 9.8|2E+05, 0, 9.8"}
+        d.BoundS.AddRange({"1, 5, 1, 1, 1, 0, 0, 0", "2, 5, 1, 1, 1, 0, 0, 0"})
+        d.Surf.AddRange({"1, 6, -100", "2, 6, -200"})
+        Dim rep() As String = RunMain(d.Write("cubes"), 2)
+        File.AppendAllText("/tmp/calc-dbg.txt", "ST " & MaxValue(rep, "σx") & " " & MaxValue(rep, "δX") & vbLf)
+        Assert.Equal(200, MaxValue(rep, "σx"), 2)
     End Sub
 
 End Class
