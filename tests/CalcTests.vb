@@ -128,43 +128,53 @@ Public Class CalcTests
         Return {CSng(a(2)), CSng(a(3)), CSng(a(4))}
     End Function
 
-    <Theory>
-    <InlineData(0)>
-    <InlineData(1)>
-    <InlineData(2)>
-    Public Sub Examples(ByVal solver As Integer)
-        Dim s As String = ""
-        Directory.CreateDirectory(WorkDir)
-        For Each f In {"beam-struct.dat", "beam-time.dat", "beam-freq.dat"}
-            File.Copy(Path.Combine(ExDir, f), Path.Combine(WorkDir, f), True)
-        Next
-        For Each f In {"beam-time.dat", "beam-freq.dat"}
-            Dim rep() As String = RunMain(Path.Combine(WorkDir, f), solver)
-            s &= f & " " & solver & " dz=" & MaxValue(rep, "δZ") & " dx=" & MaxValue(rep, "δX") & " lines=" & rep.Length & vbLf
-        Next
-        File.AppendAllText("/tmp/calc-ex.txt", s)
-    End Sub
-
     ''' <summary>
-    ''' 静荷重（KindSLoad 1）の手計算：1×1×1 の剛な要素（E 1e9）を X、Y 拘束し、節点1の Z ばね k だけで支える。
-    ''' 自重 W、上面の面圧 p・A、座標位置荷重 F はどれも全節点の δZ = -荷重/k になる
+    ''' 例題（片持ち梁）の一般応答（先端の衝撃荷重）と周波数応答（基部の加速度）が最後まで計算され、結果ファイルに
+    ''' 見出し、全出力ステップ、最大値表が書かれる。最大変位は3つの解法で同じ
     ''' </summary>
     <Theory>
     <InlineData(0)>
     <InlineData(1)>
     <InlineData(2)>
-    Public Sub StaticLoadsGiveTheirResultants(ByVal solver As Integer)
-        Dim d As New InputData With {.KindSLoad = 1}
+    Public Sub ExamplesRunToTheResultFile(ByVal solver As Integer)
+        Dim rep() As String, t As Single
+        Directory.CreateDirectory(WorkDir)
+        For Each f In {"beam-struct.dat", "beam-time.dat", "beam-freq.dat"}
+            File.Copy(Path.Combine(ExDir, f), Path.Combine(WorkDir, f), True)
+        Next
+        rep = RunMain(Path.Combine(WorkDir, "beam-time.dat"), solver)
+        Assert.Equal("解析種類：一般応答", rep(3))
+        Assert.Equal(31, rep.Count(Function(a) a.StartsWith("＜時間メッシュ番号、時間＞")))   '0～0.03 秒を2ステップごと
+        Assert.Equal(-0.0002655, MaxValue(rep, "δZ", t), 7)
+        Assert.Equal(0.008, t, 4)
+        Assert.StartsWith("END", rep.Last())
+        Assert.Contains("δZ", CalcRes)
+        rep = RunMain(Path.Combine(WorkDir, "beam-freq.dat"), solver)
+        Assert.Equal("解析種類：周波数応答", rep(3))
+        Assert.Equal(21, rep.Count(Function(a) a.StartsWith("＜周期内メッシュ番号、角度、周期内時間＞")))  '角度0と1周期20分割
+        Assert.Equal(-0.000187, MaxValue(rep, "δZ"), 6)
+    End Sub
+
+    ''' <summary>
+    ''' 自由振動の周期：1×1×1 の要素（質量 m = 1）を X、Y 拘束し、節点1の Z ばね k = 4π² m（周期1秒）で支える。
+    ''' 一定の力 -k を加え続けると、変位は 0 と -2 の間を振動し、最大 -2 は半周期の 0.5 秒（刻み 0.01 秒）
+    ''' </summary>
+    <Theory>
+    <InlineData(0)>
+    <InlineData(1)>
+    <InlineData(2)>
+    Public Sub SpringMassVibratesWithItsPeriod(ByVal solver As Integer)
+        Dim t As Single, k As Double = 4 * Math.PI ^ 2
+        Dim d As New InputData With {.Mat = "1E+05, 0, 9.8", .Times = "0.6,0.01,60,1"}
         For face = 3 To 6
             d.BoundS.Add($"1, {face}, 1, 1, 0, 0, 0, 0")
         Next
-        d.Spring.Add("1, 0, 0, 0, 40, 0, 0, 0")
-        d.Body = "1|0,0,-1|0|0|9.8"        '自重 9.8
-        d.Surf.Add("1, 2, 10")             '上面（ζ=+1）の面圧 10
-        d.ForceA.Add("0.3, 0.6, 0.2, 0, 0, -20")
-        d.Mat = "100, 0, 9.8"
-        Dim rep() As String = RunMain(d.Write("static"), solver)
-        Assert.Equal(-(9.8 + 10 + 20) / 40, FirstDisp(rep, 1)(2), 4)
+        d.Spring.Add($"1, 0, 0, 0, {k}, 0, 0, 0")
+        d.VibPoint(0) = "1, 0, 0, 1"
+        d.VibData(0) = $"0, {-k}" : d.VibData(1) = $"1, {-k}"
+        Dim rep() As String = RunMain(d.Write("period"), solver)
+        Assert.Equal(-2, MaxValue(rep, "δZ", t), 2)
+        Assert.InRange(t, 0.495, 0.515)    '力はステップ1から働くので半刻み遅れる
     End Sub
 
     ''' <summary>
@@ -219,7 +229,6 @@ Public Class CalcTests
         Dim rep() As String = RunMain(d.Write("spring"), solver)
         Dim u7() As Single = FirstDisp(rep, 7), u1() As Single = FirstDisp(rep, 1)
         Dim want() As Double = {6 / 7, -1 / 7, -1 / 7, 1 / 7, 1 / 7, 1 / 7}, got() As Single = {u7(0), u7(1), u7(2), u1(0), u1(1), u1(2)}
-        File.AppendAllText("/tmp/calc-dbg.txt", "S" & solver & " " & String.Join(" ", got) & vbLf)
         For k = 0 To 5
             Assert.Equal(want(k), got(k), 5)
         Next
@@ -249,7 +258,6 @@ Public Class CalcTests
         Assert.Equal(m, RMmatrix(1), 6)
         Dim a As Double = k0 - m * w * w, b As Double = 2 * c * w
         Dim re As Double = 1 / a + a / (a * a + b * b), im As Double = -b / (a * a + b * b)
-        File.AppendAllText("/tmp/calc-dbg.txt", "D" & solver & " " & MaxValue(rep, "δX") & " " & Math.Sqrt(re * re + im * im) / 2 & vbLf)
         Assert.Equal(Math.Sqrt((re * re + im * im) / 12), Math.Abs(MaxValue(rep, "δX")), 3)
     End Sub
 
@@ -305,7 +313,6 @@ Public Class CalcTests
         d.BoundS.AddRange({"1, 5, 1, 1, 1, 0, 0, 0", "2, 5, 1, 1, 1, 0, 0, 0"})
         d.Surf.AddRange({"1, 6, -100", "2, 6, -200"})
         Dim rep() As String = RunMain(d.Write("cubes"), 2)
-        File.AppendAllText("/tmp/calc-dbg.txt", "ST " & MaxValue(rep, "σx") & " " & MaxValue(rep, "δX") & vbLf)
         Assert.Equal(200, MaxValue(rep, "σx"), 2)
     End Sub
 
