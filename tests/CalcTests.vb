@@ -316,4 +316,117 @@ Public Class CalcTests
         Assert.Equal(200, MaxValue(rep, "σx"), 2)
     End Sub
 
+    ''' <summary>
+    ''' 要素の規則（2×1×1 の直方体）：形状関数は和が1で自分の節点で1、他の節点で0。全体座標微分は座標の微分（1 と 0）を再現し、
+    ''' det J は体積/8、XG はガウス点の座標。外挿行列 Tr の各行の和は1で、2次の場のガウス点値を節点値に戻す。
+    ''' 集中質量の和は要素の質量（単位体積重量・体積/重力加速度）
+    ''' </summary>
+    <Fact>
+    Public Sub ElementFunctionsFollowTheirRules()
+        Dim det, sum, dxx, dxy As Double
+        Npoint = 20 : Nelem = 1 : KindElem = 0
+        ReDim NNelem(1, 20), NumMat(1), Xdata(20), Ydata(20), Zdata(20), DataMat(1, 3)
+        For k = 1 To 20
+            NNelem(1, k) = k : Xdata(k) = Corner(k - 1, 0) + 1 : Ydata(k) = (Corner(k - 1, 1) + 1) / 2 : Zdata(k) = (Corner(k - 1, 2) + 1) / 2
+            XE(k) = Xdata(k) : YE(k) = Ydata(k) : ZE(k) = Zdata(k)
+        Next
+        For Each p In {New Double() {0.3, -0.7, 0.1}, New Double() {-1, 1, -1}, New Double() {0, 0.5, 1}}
+            ShapeFunc(1, p(0), p(1), p(2))
+            JacobElem(1, 1, 5, det)
+            sum = 0 : dxx = 0 : dxy = 0
+            For k = 1 To 20
+                sum += Shape(k) : dxx += Dx(k) * XE(k) : dxy += Dx(k) * YE(k)
+            Next
+            Assert.Equal(1, sum, 12)
+            Assert.Equal(0.25, det, 12)
+            Assert.Equal(1, dxx, 10)
+            Assert.Equal(0, dxy, 10)
+            Assert.Equal(p(0) + 1, XG(5), 10)
+        Next
+        For j = 1 To 20
+            ShapeFunc(1, Corner(j - 1, 0), Corner(j - 1, 1), Corner(j - 1, 2))
+            For k = 1 To 20
+                Assert.Equal(If(j = k, 1.0, 0.0), Shape(k), 12)
+            Next
+        Next
+
+        Dim tr(20, 27) As Single, g() As Double = {-Math.Sqrt(0.6), 0, Math.Sqrt(0.6)}
+        Dim f As Func(Of Double, Double, Double, Double) = Function(x, y, z) x * x - 2 * y * z + z + 3
+        TrSet(tr)
+        For kc = 1 To 20
+            Dim rs As Double = 0, v As Double = 0
+            For kk = 1 To 27
+                rs += tr(kc, kk) : v += tr(kc, kk) * f(g((kk - 1) \ 9), g(((kk - 1) \ 3) Mod 3), g((kk - 1) Mod 3))
+            Next
+            Assert.Equal(1, rs, 5)
+            Assert.Equal(f(Corner(kc - 1, 0), Corner(kc - 1, 1), Corner(kc - 1, 2)), v, 4)
+        Next
+
+        NumMat(1) = 1 : DataMat(1, 3) = 9.8F : AccGrav = 9.8F : CoeffM = 0
+        NboundP = 0 : NboundS = 0 : NPvib = 0 : KindSolver = 0
+        VibDataPrep()
+        Assert.Equal(60, Norder)
+        sum = 0
+        For k = 1 To 20
+            sum += RMmatrix(3 * k - 2)
+        Next
+        Assert.Equal(2, sum, 5)
+    End Sub
+
+    ''' <summary>
+    ''' 座標位置荷重の要素検索：例題の梁の点 (0.6, 0.03, 0.07) は要素3の (ξ,η,ζ) = (-0.2,-0.4,0.4) で、Shape はその点の値。
+    ''' 梁の外の点は ie = 0
+    ''' </summary>
+    <Fact>
+    Public Sub ElemFAFindsTheElementOfAPoint()
+        Dim ie As Integer, xi, eta, zeta As Single, x As Double
+        Dfile2InputU(Path.Combine(ExDir, "beam-struct.dat"))
+        AxisCheck(1, Nelem, Rlenmax, AxisMax, AxisMin, Xdata, Ydata, Zdata)
+        EpsL = Rlenmax * 0.00001F : CInc = 3 : CRed = 0.2F
+        ElemFA(ie, xi, eta, zeta, 0.6, 0.03, 0.07)
+        Assert.Equal(3, ie)
+        Assert.Equal(-0.2, xi, 5) : Assert.Equal(-0.4, eta, 5) : Assert.Equal(0.4, zeta, 5)
+        For k = 1 To 20
+            x += Shape(k) * Xdata(NNelem(3, k))
+        Next
+        Assert.Equal(0.6, x, 6)
+        ElemFA(ie, xi, eta, zeta, 1.2, 0.05, 0.05)
+        Assert.Equal(0, ie)
+    End Sub
+
+    ''' <summary>
+    ''' スカイライン法の節点番号付け替え：番号を混ぜた例題の梁で、Kcomp は 1～Npoint の並べ替え、KRcomp はその逆で、
+    ''' 返すバンド幅は新しい番号での値で元より狭い
+    ''' </summary>
+    <Fact>
+    Public Sub NodeRenumberingIsAPermutation()
+        Dim mb0, mb, mb2 As Integer
+        Dfile2InputU(Path.Combine(ExDir, "beam-struct.dat"))
+        Dim x() As Single = Xdata.Clone(), y() As Single = Ydata.Clone(), z() As Single = Zdata.Clone()
+        For i = 1 To Npoint     '節点 i を ((i-1)・23 mod 56)+1 番に付け替える
+            Dim n As Integer = ((i - 1) * 23) Mod Npoint + 1
+            Xdata(n) = x(i) : Ydata(n) = y(i) : Zdata(n) = z(i)
+        Next
+        For e = 1 To Nelem
+            For k = 1 To 20
+                NNelem(e, k) = ((NNelem(e, k) - 1) * 23) Mod Npoint + 1
+            Next
+        Next
+        Nspring = 0 : Ndamp = 0
+        ReDim Kcomp(Npoint), KRcomp(Npoint), x(Npoint), y(Npoint), z(Npoint)
+        For i = 1 To Npoint
+            Kcomp(i) = i
+        Next
+        AxisValueTreat(x, y, z)
+        BandWidth2(mb0, Kcomp)
+        PnumImproveNew(mb, mb0, x, y, z)
+        Assert.Equal(Enumerable.Range(1, Npoint), Kcomp.Skip(1).OrderBy(Function(k) k))
+        For i = 1 To Npoint
+            Assert.Equal(i, KRcomp(Kcomp(i)))
+        Next
+        BandWidth2(mb2, Kcomp)
+        Assert.Equal(mb2, mb)
+        Assert.True(mb < mb0)
+    End Sub
+
 End Class
