@@ -1156,8 +1156,7 @@ Public Class FEM3VRCal4
                     NS = NS + 1
                 End If
             Next I
-            ' After any removal all Nall addresses are
-            ' renumbered consecutively.
+            ' After any removal all Nall addresses are renumbered consecutively.
             If NS > 0 Then  'Lcomp()の再設定を実行
                 NS = 0
                 For I = 1 To Npoint

@@ -319,6 +319,7 @@ Public Class CalcTests
     ''' <summary>
     ''' 要素の規則（2×1×1 の直方体）：形状関数は和が1で自分の節点で1、他の節点で0。全体座標微分は座標の微分（1 と 0）を再現し、
     ''' det J は体積/8、XG はガウス点の座標。外挿行列 Tr の各行の和は1で、2次の場のガウス点値を節点値に戻す。
+    ''' 各面の8節点から求める法線は外向きの単位ベクトルで、RinvJ の列から積分した面積は面の面積。
     ''' 集中質量の和は要素の質量（単位体積重量・体積/重力加速度）
     ''' </summary>
     <Fact>
@@ -360,6 +361,29 @@ Public Class CalcTests
             Next
             Assert.Equal(1, rs, 5)
             Assert.Equal(f(Corner(kc - 1, 0), Corner(kc - 1, 1), Corner(kc - 1, 2)), v, 4)
+        Next
+
+        Dim nf(8), ndir As Integer, ph(3), vn(3), vx(3), vy(3), vz(3) As Single
+        Dim area() As Double = {1, 2, 2, 1}    'ndir 1：ζ固定（2×1）、2：η固定（2×1）、3：ξ固定（1×1）
+        For face = 1 To 6
+            SurfaceCond(face, ndir, nf, ph)
+            vx(1) = 0 : vy(1) = 0 : vz(1) = 0
+            For j = 2 To 8 Step 2
+                vx(1) += XE(nf(j)) / 4 : vy(1) += YE(nf(j)) / 4 : vz(1) += ZE(nf(j)) / 4
+            Next
+            vx(2) = XE(nf(2)) : vy(2) = YE(nf(2)) : vz(2) = ZE(nf(2)) : vx(3) = XE(nf(4)) : vy(3) = YE(nf(4)) : vz(3) = ZE(nf(4))
+            SurfaceVector(vn, vx, vy, vz)
+            Assert.Equal(If(face Mod 2 = 0, 1, -1), vn(4 - ndir), 6)   '外向き
+            sum = 0
+            For Each a In g
+                For Each b In g
+                    ph(If(ndir = 3, 2, 1)) = a : ph(If(ndir = 1, 2, 3)) = b
+                    ShapeFunc(1, ph(1), ph(2), ph(3))
+                    JacobElem2(1, 1, det, nf)
+                    sum += Math.Sqrt(RinvJ(1, 4 - ndir) ^ 2 + RinvJ(2, 4 - ndir) ^ 2 + RinvJ(3, 4 - ndir) ^ 2) * If(a = 0, 8 / 9.0, 5 / 9.0) * If(b = 0, 8 / 9.0, 5 / 9.0)
+                Next
+            Next
+            Assert.Equal(area(ndir), sum, 5)
         Next
 
         NumMat(1) = 1 : DataMat(1, 3) = 9.8F : AccGrav = 9.8F : CoeffM = 0
