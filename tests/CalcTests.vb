@@ -1,7 +1,7 @@
 ''' <summary>
 ''' 振動応答計算（FEM3VRCal3 の CG、ICCG と FEM3VRCal4 のスカイライン法）を、開始フォームから
 ''' プログラムと同じ順に開いて実行し、書かれた結果ファイルの値を確かめる。
-''' 手計算と比べる小さなモデル（20節点要素1個）は、入力データ形式のままテストの中で書く。
+''' 手計算と比べる小さなモデル（20節点要素1個、または例題の梁の構造データ）の入力データは、入力データ形式のままテストの中で書く。
 ''' </summary>
 Public Class CalcTests
 
@@ -16,21 +16,21 @@ Public Class CalcTests
 
     ''' <summary>入力データファイルの内容（既定は荷重なし、ＭＫ型、一般応答）</summary>
     Private Class InputData
-        Public KAnal, KindSLoad, KindVEqua, KindDamp, KindLvib, Kbfree As Integer
+        Public KAnal, KindSLoad, KindVEqua, KindDamp As Integer
         Public Times As String = "0.001,0.0005,1,1", Freqs As String = "0,0,0,0"
         '材料（E、ν、単位体積重量）は | で区切って並べる
-        Public Lx As Single = 1, Mat As String = "1E+06, 0, 9.8", Damping As String = "0,0"
+        Public Mat As String = "1E+06, 0, 9.8"
         Public Body As String = "0|0,0,-1|0|0|9.8"
-        Public Struct As String = ""   '構造データ（空なら Lx×1×1 の要素1個を書く）
+        Public Struct As String = ""   '構造データ（空なら 1×1×1 の要素1個を書く）
         Public BoundP, BoundS, Force, ForceA, Surf, Spring, Damp As New List(Of String)
         '反復法は右辺が0の方程式を解けない（0/0）ので、既定で節点25に小さな X 方向の振動外力を与える
         Public VibPoint As New List(Of String) From {"25, 1, 0, 0"}, VibData As New List(Of String) From {"0, 0.001", "1, 0.001"}
 
-        '構造データ（Lx×1×1 の要素1個）と入力データを書き、入力データファイルのパスを返す
+        '構造データ（1×1×1 の要素1個）と入力データを書き、入力データファイルのパスを返す
         Public Function Write(ByVal name As String) As String
             Dim s As New List(Of String) From {"＜＜3D構造データ＞＞", name, "要素の種類,0", "＜節点データ＞", "節点数,20", "節点番号、X座標、Y座標、Z座標"}
             For k = 0 To 19
-                s.Add($"{k + 1}, {Lx * (Corner(k, 0) + 1) / 2}, {(Corner(k, 1) + 1) / 2}, {(Corner(k, 2) + 1) / 2}")
+                s.Add($"{k + 1}, {(Corner(k, 0) + 1) / 2}, {(Corner(k, 1) + 1) / 2}, {(Corner(k, 2) + 1) / 2}")
             Next
             s.AddRange({"＜要素データ＞", "要素数,1", "要素番号、材料番号、節点番号1～20", "1, 1, " & String.Join(", ", Enumerable.Range(1, 20)), "END"})
             Directory.CreateDirectory(WorkDir)
@@ -40,11 +40,11 @@ Public Class CalcTests
             End If
             Dim t() As String = Times.Split(","c), q() As String = Freqs.Split(","c), b() As String = Body.Split("|"c)
             s = New List(Of String) From {"＜＜3D振動応答解析の入力データ＞＞", name, "構造データファイル," & Struct, "＜解析条件＞",
-                "解析種類," & KAnal, "静荷重," & KindSLoad, "振動方程式," & KindVEqua, "減衰," & KindDamp, "振動外力," & KindLvib, "拘束の扱い," & Kbfree,
+                "解析種類," & KAnal, "静荷重," & KindSLoad, "振動方程式," & KindVEqua, "減衰," & KindDamp, "振動外力,0", "拘束の扱い,0",
                 "＜一般応答の条件＞", "計算打切り時間," & t(0), "計算時間間隔," & t(1), "振動外力時間間隔の倍率," & t(2), "出力時間間隔の倍率," & t(3),
                 "＜周波数応答の条件＞", "振動数," & q(0), "１周期分割数," & q(1), "最大繰返し数," & q(2), "収束判定誤差比率," & q(3),
                 "＜材料データ＞", "材料数," & Mat.Split("|"c).Length, "材料番号、ヤング係数、ポアソン比、単位体積重量",
-                "＜減衰データ＞", "質量比例係数," & Damping.Split(","c)(0), "剛性比例係数," & Damping.Split(","c)(1)}
+                "＜減衰データ＞", "質量比例係数,0", "剛性比例係数,0"}
             For k = 1 To Mat.Split("|"c).Length
                 s.Insert(s.IndexOf("＜減衰データ＞"), k & ", " & Mat.Split("|"c)(k - 1))
             Next
