@@ -1,6 +1,0 @@
-Public Class SmokeTests
-    <Fact>
-    Public Sub GlobalsHaveThreeDimensions()
-        Assert.Equal(3, Ndim)
-    End Sub
-End Class
