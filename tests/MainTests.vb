@@ -44,6 +44,7 @@ Public Class MainTests
         Dim f As String = Path.Combine(dir, "nostruct.dat")
         File.WriteAllText(f, File.ReadAllText(Path.Combine(Examples, "beam-time.dat")).Replace("beam-struct.dat", "none.dat"))
         Dim texts As New List(Of String)
+        Dim ncal As Integer = Application.OpenForms.OfType(Of FEM3VRCal3).Count()
         Dim main As New FEM3VRMain
         main.Show()
         main.TextBox1.Text = f
@@ -52,7 +53,7 @@ Public Class MainTests
         End Using
         main.Close()
         Assert.Contains(texts, Function(s) s.Contains("構造データファイルを読み込めません！") And s.Contains(Path.Combine(dir, "none.dat")))
-        Assert.Empty(Application.OpenForms.OfType(Of FEM3VRCal3))
+        Assert.Equal(ncal, Application.OpenForms.OfType(Of FEM3VRCal3).Count())
     End Sub
 
     <Fact>
