@@ -450,9 +450,9 @@ Public Module FEM3VRGlobal
     Public Sub RoundTreat(ByVal kind As Integer, ByVal nb As Integer, ByRef v As Single)
         Select Case kind
             Case 1
-                v = CSng(Math.Round(CDbl(v), nb))
+                v = CSng(Math.Round(CDbl(v), nb, MidpointRounding.AwayFromZero))
             Case 2
-                v = CSng(Math.Round(v / 10.0 ^ nb) * 10.0 ^ nb)
+                v = CSng(Math.Round(v / 10.0 ^ nb, MidpointRounding.AwayFromZero) * 10.0 ^ nb)
         End Select
     End Sub
 

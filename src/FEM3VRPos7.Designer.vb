@@ -206,7 +206,7 @@ Partial Class FEM3VRPos7
         Me.RadioButton12.Name = "RadioButton12"
         Me.RadioButton12.Size = New System.Drawing.Size(56, 16)
         Me.RadioButton12.TabIndex = 10
-        Me.RadioButton12.Text = "σmaxRadioButton12"
+        Me.RadioButton12.Text = "σmax"
         '
         'RadioButton11
         '
