@@ -1,5 +1,3 @@
-'テストから Friend のコントロールを使えるようにする（.vbproj の InternalsVisibleTo は GenerateAssemblyInfo=false では生成されない）
-<Assembly: System.Runtime.CompilerServices.InternalsVisibleTo("FEM3VibRes.Tests")>
 ''' <summary>
 ''' 20節点固体要素（KindElem 0）の形状関数、ヤコビアン、要素面、座標位置の要素検索、
 ''' ガウス点から節点への応力外挿、スカイライン法の節点番号付け替え、振動計算の準備。
