@@ -32,9 +32,9 @@ Public Class FEM3VRPos7
         '第６行　項目名（タイトル）
         If KAnal = 0 Then
             strsp(0) = "時間"
-            ' Number of output rows, used only to scale the progress bar. For example, TimeMax
-            ' 1.0, DTime 0.01 and Nstep 10 give Int(10) + 1 = 11 rows.
-            icount_end = Int(TimeMax / DTime / Nstep) + 1
+            ' Number of output rows, used only to scale the progress bar. The last step is written
+            ' even off the Nstep grid, so e.g. 60 steps with Nstep 11 give 6 + 1 = 7 rows.
+            icount_end = Math.Ceiling(Int(TimeMax / DTime + 0.001) / Nstep) + 1
         Else
             strsp(0) = "角度"
             icount_end = NdivCyc + 1

@@ -76,9 +76,9 @@ Public Class FEM3VRPos8
         '*****  ラベル
         If KAnal = 0 Then
             NXstring(0) = "時間"
-            ' One row per output step, e.g. TimeMax 1.0, DTime 0.001, Nstep 10 gives 100 + 1 = 101
-            ' rows.
-            NXmax = Int(TimeMax / DTime / Nstep) + 1
+            ' One row per output step, the last one even off the Nstep grid, e.g. 60 steps with
+            ' Nstep 11 give 6 + 1 = 7 rows.
+            NXmax = Math.Ceiling(Int(TimeMax / DTime + 0.001) / Nstep) + 1
         Else
             NXstring(0) = "角度"
             NXmax = NdivCyc + 1
