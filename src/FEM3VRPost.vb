@@ -17,8 +17,8 @@ Public Class FEM3VRPost
     Dim Nout, NPmax As Integer
 
     ''' <summary>
-    ''' Also replaces Title with the result file's second line. The marker line and the 18 lines
-    ''' after it become CalcRes.
+    ''' Also replaces Title with the result file's second line. The marker line and the table after
+    ''' it (at most 18 lines; force rows only for nonzero maxima) up to the END line become CalcRes.
     ''' </summary>
     Private Sub ResDataKeyDisp()
         Dim str1 As String = ""
@@ -33,6 +33,7 @@ Loop1:
         CalcRes = CalcRes & Cr & str1
         For i = 1 To 18
             str1 = sr.ReadLine
+            If str1 Like "END*" Then Exit For
             CalcRes = CalcRes & Cr & str1
         Next i
         CalcRes = CalcRes & Cr
@@ -68,9 +69,9 @@ Loop1:
             str1 = sr.ReadLine
             str = str1.Split(",")
             j1 = str(1)   '出力間隔
-            ' The 0.001 keeps a quotient like 99.9999 from truncating to 99; e.g. total 1.0, step
-            ' 0.01, interval 5 gives 100 / 5 = 20 outputs.
-            Nout = Int(Vx / Vy + 0.001) / j1
+            ' The 0.001 keeps a quotient like 99.9999 from truncating to 99; the last step is written
+            ' even off the interval, so 100 steps with interval 5 give 20 outputs and with 11 give 10.
+            Nout = Math.Ceiling(Int(Vx / Vy + 0.001) / j1)
         Else
             str1 = sr.ReadLine
             str1 = sr.ReadLine
