@@ -1,0 +1,317 @@
+''' <summary>
+''' 後処理のテストで共有する計算結果：例題の入力データを一時フォルダへ写し、主フォームから計算して .rep を作る。
+''' beam-time11 は beam-time の出力時間間隔の倍率を 11 にしたもの（60 ステップが 11 で割り切れない）
+''' </summary>
+Public Class PostFixture
+    Implements IDisposable
+    Public ReadOnly Dir As String = Path.Combine(Path.GetTempPath(), "FEM3VRPostTests")
+    Public ReadOnly Names As String() = {"beam-time", "beam-time11", "beam-freq"}
+
+    Public Sub New()
+        Dim ex As String = Path.GetFullPath(Path.Combine(AppContext.BaseDirectory, "../../../../examples"))
+        Directory.CreateDirectory(Dir)
+        For Each f In {"beam-struct", "beam-time", "beam-freq"}
+            File.Copy(Path.Combine(ex, f & ".dat"), Dat(f), True)
+        Next
+        File.WriteAllText(Dat("beam-time11"), File.ReadAllText(Dat("beam-time")).Replace("出力時間間隔の倍率,2", "出力時間間隔の倍率,11"))
+        KindBatch = 1
+        For Each n In Names
+            Dim m As New FEM3VRMain
+            m.Show()
+            m.TextBox1.Text = Dat(n)
+            m.ComboBox1.SelectedIndex = 2
+            Kfinish = 0
+            m.Button2.PerformClick()
+            m.Close()
+            If Kfinish <> 1 Then Throw New Exception(n & " の計算が終わりません")
+        Next
+    End Sub
+
+    Public Function Dat(n As String) As String
+        Return Path.Combine(Dir, n & ".dat")
+    End Function
+
+    Public Function Rep(n As String) As String
+        Return Path.Combine(Dir, n & ".rep")
+    End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Directory.Delete(Dir, True)
+    End Sub
+End Class
+
+''' <summary>
+''' メッセージボックスとファイルダイアログにタイマーで答える（Mono ではどちらもフォーム）。
+''' メッセージは「見出し|本文」で Messages へ。ファイルダイアログにはファイル名 FileName を入れて開く・保存を押す
+''' </summary>
+Public Class Answerer
+    Implements IDisposable
+    Public ReadOnly Messages As New List(Of String)
+    Public FileName As String = ""
+    Private ReadOnly Done As New HashSet(Of Form)
+    Private WithEvents Tm As New Timer With {.Interval = 30}
+
+    Public Sub New()
+        Tm.Start()
+    End Sub
+
+    Private Sub Tm_Tick(sender As Object, e As EventArgs) Handles Tm.Tick
+        Dim f As Form = Nothing
+        For Each o As Form In Application.OpenForms
+            If o.Visible AndAlso Not Done.Contains(o) AndAlso (o.GetType().Name = "MessageBoxForm" OrElse o.GetType().Name = "DialogForm") Then f = o
+        Next
+        If f Is Nothing Then Exit Sub
+        Done.Add(f)
+        AddHandler f.VisibleChanged, Sub() Done.Remove(f)
+        If f.GetType().Name = "MessageBoxForm" Then
+            Messages.Add(f.Text & "|" & CStr(f.GetType().GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(f)))
+            For Each b As Control In f.Controls
+                If b.Text.Replace("&", "") = "Yes" Or b.Text.Replace("&", "") = "OK" Then f.BeginInvoke(New Action(AddressOf CType(b, Button).PerformClick))
+            Next
+        Else
+            For Each b As Control In f.Controls
+                If TypeOf b Is ComboBox AndAlso CType(b, ComboBox).DropDownStyle = ComboBoxStyle.DropDown Then b.Text = FileName
+            Next
+            For Each b As Control In f.Controls
+                If b.Text = "Open" Or b.Text = "Save" Then f.BeginInvoke(New Action(AddressOf CType(b, Button).PerformClick))
+            Next
+        End If
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Tm.Stop()
+        Tm.Dispose()
+    End Sub
+End Class
+
+Public Class PostTests
+    Implements IClassFixture(Of PostFixture)
+    Private ReadOnly fx As PostFixture
+
+    Public Sub New(f As PostFixture)
+        fx = f
+    End Sub
+
+    ''' <summary>主フォームに入力データを入れて後処理のボタン（Button3～9）を押し、開いた FEM3VRPost を返す</summary>
+    Private Function OpenPost(n As String, button As Integer) As FEM3VRPost
+        Dim m As New FEM3VRMain
+        m.Show()
+        Fm = "" : Fy = ""
+        m.TextBox1.Text = fx.Dat(n)
+        CType(m.Controls("Button" & button), Button).PerformClick()
+        m.Close()
+        Return Opened(Of FEM3VRPost)()
+    End Function
+
+    Private Shared Function Opened(Of T As Form)() As T
+        Return Application.OpenForms.OfType(Of T)().Last()
+    End Function
+
+    Private Shared Function Nums(s As String) As Single()
+        Return Array.ConvertAll(s.Split(","), Function(x) CSng(x))
+    End Function
+
+    ''' <summary>.rep の出力ステップごとに、見出しの時間（角度）と節点 node の変位3個・応力10個</summary>
+    Private Shared Function NodeRows(r As String(), node As Integer) As List(Of List(Of Single))
+        Dim rows As New List(Of List(Of Single))
+        For i = 0 To r.Length - 1
+            If r(i).StartsWith("＜時間メッシュ番号") Or r(i).StartsWith("＜周期内メッシュ番号") Then
+                rows.Add(New List(Of Single) From {CSng(r(i).Split(",")(2))})
+            ElseIf r(i) = "＜変位データ＞" Or r(i) = "＜応力データ＞" Then
+                rows(rows.Count - 1).AddRange(Nums(r(i + 1 + node)).Skip(2))
+            End If
+        Next
+        Return rows
+    End Function
+
+    <Fact>
+    Public Sub GraphOfOneNodeHasARowPerStep()
+        For Each n In fx.Names
+            Dim r As String() = File.ReadAllLines(fx.Rep(n))
+            Dim g As String = Path.Combine(fx.Dir, n & "-1.txt")
+            KindGraph = 1
+            Dim p As FEM3VRPost = OpenPost(n, 5)
+            p.Button1.PerformClick()
+            Dim p7 As FEM3VRPos7 = Opened(Of FEM3VRPos7)()
+            p7.TextBox1.Text = "55"
+            p7.TextBox2.Text = g
+            Using a As New Answerer
+                p7.Button1.PerformClick()
+                Assert.Equal({"計算終了|グラフデータをファイル出力しました。"}, a.Messages)
+            End Using
+            Dim w As String() = File.ReadAllLines(g)
+            Assert.Equal({"＜＜3D振動応答解析結果のグラフデータ＞＞", r(1), "［入力データファイル］," & fx.Dat(n), "［解析結果ファイル］," & fx.Rep(n), "節点番号, 55"}, w.Take(5))
+            Dim rows = NodeRows(r, 55)
+            Assert.Equal(rows.Count + 7, w.Length)
+            For i = 0 To rows.Count - 1
+                Assert.Equal(rows(i), Nums(w(i + 6)))
+            Next
+            Assert.Equal("END", w.Last())
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub GraphOfManyNodesHasTheVariableOfEachNode()
+        '一般応答は応力（σx）、周波数応答は変位（δZ）の節点1、30、55
+        For Each c In {("beam-time", "RadioButton6", "σx", 4), ("beam-freq", "RadioButton5", "δZ", 3)}
+            Dim r As String() = File.ReadAllLines(fx.Rep(c.Item1))
+            Dim g As String = Path.Combine(fx.Dir, c.Item1 & "-2.txt")
+            KindGraph = 2 : KvalueG = 1 : NPgraph = 1
+            Dim p As FEM3VRPost = OpenPost(c.Item1, 5)
+            p.Button1.PerformClick()
+            Dim p7 As FEM3VRPos7 = Opened(Of FEM3VRPos7)()
+            CType(p7.Controls.Find(c.Item2, True)(0), RadioButton).Checked = True
+            p7.TextBox1.Text = "3"
+            p7.TextBox2.Text = g
+            p7.Button1.PerformClick()
+            Dim p8 As FEM3VRPos8 = Opened(Of FEM3VRPos8)()
+            Dim t As Object = p8.DataGrid1.DataSource
+            Dim nodes As Integer() = {1, 30, 55}
+            For i = 0 To 2
+                t.Rows(i)(1) = Str(nodes(i))
+            Next
+            Using a As New Answerer
+                p8.Button1.PerformClick()
+                Assert.Equal({"計算終了|グラフデータをファイル出力しました。"}, a.Messages)
+            End Using
+            Dim w As String() = File.ReadAllLines(g)
+            Assert.Equal({"＜＜3D振動応答解析結果のグラフデータ２＞＞", r(1), "［入力ﾃﾞｰﾀﾌｧｲﾙ］," & fx.Dat(c.Item1), "［解析結果ﾌｧｲﾙ］," & fx.Rep(c.Item1),
+                          "節点の数, 3", "対象変数," & c.Item3, If(KAnal = 0, "時間", "角度") & ",節点1,節点30,節点55"}, w.Take(7))
+            Dim rows = Array.ConvertAll(nodes, Function(k) NodeRows(r, k))
+            Assert.Equal(rows(0).Count + 8, w.Length)
+            For i = 0 To rows(0).Count - 1
+                Assert.Equal({rows(0)(i)(0), rows(0)(i)(c.Item4), rows(1)(i)(c.Item4), rows(2)(i)(c.Item4)}, Nums(w(i + 7)))
+            Next
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub GraphRefusesWrongNodeNumbers()
+        KindGraph = 1
+        Dim p As FEM3VRPost = OpenPost("beam-time", 5)
+        p.Button1.PerformClick()
+        Dim p7 As FEM3VRPos7 = Opened(Of FEM3VRPos7)()
+        Using a As New Answerer
+            p7.TextBox1.Text = "57"
+            p7.Button1.PerformClick()
+            p7.RadioButton2.Checked = True
+            p7.TextBox1.Text = "2"
+            p7.Button1.PerformClick()
+            Dim p8 As FEM3VRPos8 = Opened(Of FEM3VRPos8)()
+            Dim t As Object = p8.DataGrid1.DataSource
+            t.Rows(0)(1) = "0"
+            p8.Button1.PerformClick()
+            t.Rows(0)(1) = "7"
+            t.Rows(1)(1) = "7"
+            p8.Button1.PerformClick()
+            p8.Close()
+            Assert.Equal({"入力エラー|節点番号が間違っています！", "入力エラー|節点番号が間違っています！", "入力エラー|節点番号が重複しています！"}, a.Messages)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub RoundingRoundsValuesAndKeepsLines()
+        For Each n In fx.Names
+            Dim r As String() = File.ReadAllLines(fx.Rep(n))
+            Dim o As String = Path.Combine(fx.Dir, n & "-r.rep")
+            Dim p As FEM3VRPost = OpenPost(n, 8)
+            Using a As New Answerer With {.FileName = o}
+                p.Button1.PerformClick()
+                Assert.Equal("ファイル出力理完了|端数処理した解析結果のファイル出力が終了しました。", a.Messages.Last())
+            End Using
+            Dim w As String() = File.ReadAllLines(o)
+            Assert.Equal(r.Length, w.Length)
+            '丸めの単位：最大値表の群（外力、変位、応力）の絶対値最大の 10^-6 倍の桁。一般応答の外力は丸めない
+            Dim m As Integer = Array.IndexOf(r, "＜最大値データ＞")
+            Dim vmax(3), u(3) As Double
+            For i = m + 3 To r.Length - 2
+                Dim k As Integer = Group(r(i))
+                vmax(k) = Math.Max(vmax(k), Math.Abs(CDbl(r(i).Split(",")(1))))
+            Next
+            For k = 1 To 3
+                If vmax(k) > 0 Then u(k) = 10.0 ^ Math.Floor(Math.Log10(vmax(k) * 0.000001))
+            Next
+            If KAnal = 0 Then u(1) = 0
+            Dim gr, changed As Integer
+            For i = 0 To r.Length - 1
+                If r(i) = "＜振動外力データ＞" Then gr = 1
+                If r(i) = "＜変位データ＞" Then gr = 2
+                If r(i) = "＜応力データ＞" Then gr = 3
+                If i > m Then gr = Group(r(i))
+                If r(i) = w(i) Then Continue For
+                changed += 1
+                Dim a As String() = r(i).Split(","), b As String() = w(i).Split(",")
+                Assert.Equal(a.Length, b.Length)
+                For k = 0 To a.Length - 1
+                    If a(k).Trim() = b(k).Trim() Then Continue For
+                    Dim x As Double = CDbl(b(k)) / u(gr)
+                    Assert.True(Math.Abs(CDbl(b(k)) - CDbl(a(k))) <= u(gr) * 0.501 And Math.Abs(x - Math.Round(x)) < 0.01, r(i) & " → " & w(i))
+                Next
+            Next
+            Assert.True(changed > 0)
+        Next
+    End Sub
+
+    ''' <summary>最大値表の行の群（1:外力 2:変位 3:応力）</summary>
+    Private Shared Function Group(s As String) As Integer
+        Return If(s.StartsWith("Ｆ"), 1, If(s.StartsWith("δ"), 2, 3))
+    End Function
+
+    <Fact>
+    Public Sub KeyValuesShowTheMaximaTable()
+        For Each n In {"beam-time", "beam-freq"}
+            Dim r As String() = File.ReadAllLines(fx.Rep(n))
+            Dim m As Integer = Array.IndexOf(r, "＜最大値データ＞")
+            Dim res As String = r(1) & Cr & String.Join(Cr, r, m, r.Length - 1 - m) & Cr
+            Dim p As FEM3VRPost = OpenPost(n, 9)
+            Using a As New Answerer
+                p.Button1.PerformClick()
+                Assert.Equal({"解析結果の主要値表示|" & res & Cr & Cr & "クリップボードにコピーしますか？"}, a.Messages)
+            End Using
+            Assert.Equal(res, Clipboard.GetText())
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub LoadTakesFilesFromDialogsAndRemembersThem()
+        '読込みに成功すると名前が一時ファイルに残り、次の FEM3VRPost が TmpFileIn で表示する
+        KindGraph = 1
+        Dim p As FEM3VRPost = OpenPost("beam-freq", 5)
+        p.Button1.PerformClick()
+        Opened(Of FEM3VRPos7)().Close()
+        Fm = "" : Fy = "" : KindPost = 3
+        p = New FEM3VRPost
+        p.Show()
+        Assert.Equal({fx.Dat("beam-freq"), fx.Rep("beam-freq")}, {p.TextBox1.Text, p.TextBox2.Text})
+        Using a As New Answerer With {.FileName = fx.Dat("beam-time")}
+            p.Button3.PerformClick()
+            Assert.Equal({fx.Dat("beam-time"), fx.Rep("beam-time")}, {p.TextBox1.Text, p.TextBox2.Text})
+            a.FileName = fx.Rep("beam-time11")
+            p.Button4.PerformClick()
+            Assert.Equal(fx.Rep("beam-time11"), p.TextBox2.Text)
+        End Using
+        p.Button1.PerformClick()
+        Opened(Of FEM3VRPos7)().Close()
+        '構造データの Title ではなく入力データの Title
+        Assert.Equal({"片持ち梁の先端衝撃荷重（一般応答）", fx.Rep("beam-time11")}, {Title, Fy})
+    End Sub
+
+    <Fact>
+    Public Sub LoadRefusesWrongFiles()
+        Dim empty As String = Path.Combine(fx.Dir, "empty.rep")
+        File.WriteAllLines(empty, File.ReadAllLines(fx.Rep("beam-freq")).Take(20))
+        Dim p As FEM3VRPost = OpenPost("beam-freq", 7)
+        Using a As New Answerer
+            For Each s In {"none.dat|beam-freq.rep", "beam-freq.dat|none.rep", "beam-freq.dat|empty.rep", "beam-freq.dat|beam-freq.rep"}
+                Dim f As String() = s.Split("|"c)
+                p.TextBox1.Text = Path.Combine(fx.Dir, f(0))
+                p.TextBox2.Text = Path.Combine(fx.Dir, f(1))
+                p.Button1.PerformClick()
+            Next
+            Assert.Equal({"オープンエラー|入力データファイルが開けません！", "オープンエラー|結果データファイルが開けません！",
+                          "ファイルエラー|計算結果ファイルにデータがありません！", "ファイルエラー|周波数応答のフーリエ変換には対応していません！"}, a.Messages)
+        End Using
+        Assert.True(p.Visible)
+        p.Close()
+    End Sub
+End Class
