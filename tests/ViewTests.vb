@@ -1,0 +1,173 @@
+''' <summary>
+''' アニメーション（FEM3VRPos9）の3D作画：フォームでのアニメーションと保存、座標変換、面リスト、
+''' 矩形による要素検索、面切断
+''' </summary>
+Public Class ViewTests
+
+    '20節点要素の局所節点の位置（ξ,η,ζ）
+    Private Shared ReadOnly Loc(,) As Integer = {
+        {-1, -1, -1}, {1, -1, -1}, {1, 1, -1}, {-1, 1, -1}, {-1, -1, 1}, {1, -1, 1}, {1, 1, 1}, {-1, 1, 1},
+        {0, -1, -1}, {1, 0, -1}, {0, 1, -1}, {-1, 0, -1}, {0, -1, 1}, {1, 0, 1}, {0, 1, 1}, {-1, 0, 1},
+        {-1, -1, 0}, {1, -1, 0}, {1, 1, 0}, {-1, 1, 0}}
+
+    ''' <summary>X方向に n 個並んだ 1×1×1 の要素の梁（X -n/2～n/2、Y、Z -0.5～0.5）と作画の準備</summary>
+    Private Shared Sub MakeBeam(ByVal n As Integer)
+        Dim num As New Dictionary(Of String, Integer)
+        Dim ne, k, key(2) As Integer
+        Dim s As String
+        Nelem = n : Npoint = 0 : Nmat = 1 : KindElem = 0
+        ReDim NNelem(n, 20), NumMat(n), Xdata(20 * n), Ydata(20 * n), Zdata(20 * n)
+        For ne = 1 To n
+            NumMat(ne) = 1
+            For k = 1 To 20
+                s = (2 * ne - 1 + Loc(k - 1, 0)) & "," & Loc(k - 1, 1) & "," & Loc(k - 1, 2)
+                If Not num.ContainsKey(s) Then
+                    Npoint += 1
+                    num.Add(s, Npoint)
+                    Xdata(Npoint) = (2 * ne - 1 + Loc(k - 1, 0)) / 2.0! - n / 2.0!
+                    Ydata(Npoint) = Loc(k - 1, 1) / 2.0!
+                    Zdata(Npoint) = Loc(k - 1, 2) / 2.0!
+                End If
+                NNelem(ne, k) = num(s)
+            Next k
+        Next ne
+        ReDim Tdisp(Npoint, 3)
+        Elem3DPrep()
+    End Sub
+
+    ''' <summary>Pos9 の静止画と同じ手順で投影し、面リストを作る（ZRotate 30°、距離倍率3、高さ倍率2）</summary>
+    Private Shared Sub ViewBeam()
+        Dim ip As Integer
+        AxisCheck(1, Nelem, Rlenmax, AxisMax, AxisMin, Xdata, Ydata, Zdata)
+        For ip = 1 To Npoint
+            Xmodel(ip) = Xdata(ip) : Ymodel(ip) = Ydata(ip) : Zmodel(ip) = Zdata(ip)
+        Next ip
+        TmatrixCalD(0, 0, 30, TransMat)
+        ModelTrans(Npoint, Xmodel, Ymodel, Zmodel)
+        Eyeh = 2 * Rlenmax : Rlenmodel = 3 * Rlenmax
+        CoordiChange(Rlenmodel)
+        PerspecCalc(1, Nelem, 0.8 * Rlenmax, Xview, Yview, Zview, Xscreen, Yscreen)
+        ReDim KSelem(Nelem, 6)
+        InnerCheck2(1, Nelem)
+        EyeCheck(1, Nelem)
+        SurfSort(1, Nelem)
+    End Sub
+
+    ''' <summary>開いているフォームのうち keep 以外（メッセージボックス等）を閉じるタイマー</summary>
+    Private Shared Function Closer(ByVal ParamArray keep() As Form) As Timer
+        Dim t As New Timer With {.Interval = 300}
+        AddHandler t.Tick, Sub()
+                               Dim fs As New List(Of Form)
+                               For Each f As Form In Application.OpenForms
+                                   If Array.IndexOf(keep, f) < 0 Then fs.Add(f)
+                               Next
+                               For Each f As Form In fs
+                                   f.Close()
+                               Next
+                           End Sub
+        t.Start()
+        Return t
+    End Function
+
+    ''' <summary>フォームのコントロールを名前で取り出す</summary>
+    Private Shared Function Ctl(ByVal f As Form, ByVal name As String) As Object
+        Return f.Controls.Find(name, True)(0)
+    End Function
+
+    <Fact>
+    Public Sub SpinAboutLineOfSightKeepsEyeDirection()
+        'Pos9 の Shift 回転（中央部）と同じ合成：視線に向けて傾け、回し、戻す
+        Dim t(4, 4), trt(4, 4) As Single
+        Dim eyeAng As Single = 33.69!
+        TmatrixCalE(90 - eyeAng, 0, 0, TransMat)
+        TmatrixCalD(0, 0, 20, trt)
+        TmatMulti(TransMat, trt)
+        TmatrixCalE(eyeAng - 90, 0, 0, TransMat)
+        TmatMulti(trt, TransMat)
+        '視線方向 (0,-Rlenmodel,Eyeh) = (0,-3,2) は動かず、X軸は動く
+        Dim v() As Single = {0, -3, 2}
+        For i = 1 To 3
+            Assert.Equal(v(i - 1), TransMat(i, 1) * v(0) + TransMat(i, 2) * v(1) + TransMat(i, 3) * v(2), 3)
+        Next i
+        Assert.True(TransMat(1, 1) < 0.99)
+        Assert.Equal(1.0!, TransMat(4, 4))
+    End Sub
+
+    <Fact>
+    Public Sub MouseCalcInvertsXYCalc()
+        Xlower = 40 : Xupper = 560 : Ylower = 40 : Yupper = 410
+        DrawScale(96, 96, 520, 370, -2, 3, -1, 1)
+        Dim x As Single = 0.7!, y As Single = -0.4!
+        XYCalc(x, y)
+        '上下反転した画素座標で、範囲の左下の点は作画域の中
+        Assert.InRange(x, 40, 560)
+        Assert.InRange(y, 40, 410)
+        Xmouse(1) = x : Ymouse(1) = y : Xmouse(2) = 40 : Ymouse(2) = 40
+        MouseCalc()
+        Assert.Equal(0.7, Xmouse(1), 4)
+        Assert.Equal(-0.4, Ymouse(1), 4)
+    End Sub
+
+    <Fact>
+    Public Sub SurfSortListsOuterVisibleFacesFarToNear()
+        MakeBeam(2)
+        ViewBeam()
+        '見える外面は要素1の -X 端面(5)、前面(3)、上面(2) と要素2の前面と上面。共有面(1の6、2の5)は出ない
+        Assert.Equal(5, NSdraw)
+        Dim d0 As Single = 1.0E+30
+        For i = 1 To NSdraw
+            Assert.False(KEorder(i) = 1 And KSorder(i) = 6 Or KEorder(i) = 2 And KSorder(i) = 5)
+            Assert.True(KSorder(i) = 2 Or KSorder(i) = 3 Or KEorder(i) = 1 And KSorder(i) = 5)
+            '面中心と視点（視点座標の (0,Eyeh,0)）の距離
+            Dim c(2) As Single
+            SurfaceSet(KEorder(i), KSorder(i), KsurfPoint)
+            For k = 1 To 8
+                Dim p As Integer = KsurfPoint(k)
+                c(0) += Xview(p) / 8 : c(1) += (Yview(p) - Eyeh) / 8 : c(2) += Zview(p) / 8
+            Next k
+            Dim d As Single = c(0) ^ 2 + c(1) ^ 2 + c(2) ^ 2
+            Assert.True(d <= d0 + 0.0001)
+            d0 = d
+        Next i
+    End Sub
+
+    <Fact>
+    Public Sub ElemSearchKeepsElementsInsideRectangle()
+        MakeBeam(3)
+        ViewBeam()
+        '要素2の投影重心だけを囲む矩形（投影座標）
+        Dim gx, gy As Single
+        For k = 1 To 20
+            gx += Xscreen(NNelem(2, k)) / 20 : gy += Yscreen(NNelem(2, k)) / 20
+        Next k
+        Xmouse(1) = gx - 0.01! : Xmouse(2) = gx + 0.01! : Ymouse(1) = gy + 0.01! : Ymouse(2) = gy - 0.01!
+        KdrawElem(3) = 0
+        Dim k1 As Integer = 1, k2 As Integer = 3
+        ElemSearch(k1, k2, Xscreen, Yscreen)
+        Assert.Equal({2, 2}, {k1, k2})
+        Assert.Equal({0, 1, 0}, {KdrawElem(1), KdrawElem(2), KdrawElem(3)})
+        '要素のない矩形では k1 = 0、消えた要素は戻さない
+        Xmouse(1) = 100 : Xmouse(2) = 101
+        ElemSearch(k1, k2, Xscreen, Yscreen)
+        Assert.Equal(0, k1)
+    End Sub
+
+    <Fact>
+    Public Sub PlaneCutHidesElementsBeyondPlane()
+        MakeBeam(3)
+        AxisCheck(1, Nelem, Rlenmax, AxisMax, AxisMin, Xdata, Ydata, Zdata)
+        KE3DCut(1) = 0 : KE3DCut(2) = 0 : KE3DCut(3) = 0
+        Dim fm As New E3DPlaneCut()
+        fm.Show()
+        Assert.Equal("0", Ctl(fm, "TextBox1").Text)
+        'X = 0.2 より大きい側を残す：重心 X = 1 の要素3だけが残る（要素2の重心は0）
+        Ctl(fm, "TextBox1").Text = "0.2"
+        Ctl(fm, "RadioButton5").Checked = True
+        Dim t As Timer = Closer(fm)
+        Ctl(fm, "Button1").PerformClick()
+        t.Stop()
+        Assert.Equal({0, 0, 1}, {KdrawElem(1), KdrawElem(2), KdrawElem(3)})
+        Assert.Equal({1, 1, 2}, {KE3DCut(1), KE3DCut(2), KE3DCut(3)})
+    End Sub
+
+End Class
