@@ -99,7 +99,7 @@ Partial Class FEM3VRPos1
         'Label4
         '
         Me.Label4.AutoSize = True
-        Me.Label4.Location = New System.Drawing.Point(16, 160)
+        Me.Label4.Location = New System.Drawing.Point(16, 104)
         Me.Label4.Name = "Label4"
         Me.Label4.Size = New System.Drawing.Size(89, 12)
         Me.Label4.TabIndex = 6
@@ -107,7 +107,7 @@ Partial Class FEM3VRPos1
         '
         'TextBox1
         '
-        Me.TextBox1.Location = New System.Drawing.Point(16, 178)
+        Me.TextBox1.Location = New System.Drawing.Point(16, 122)
         Me.TextBox1.Name = "TextBox1"
         Me.TextBox1.Size = New System.Drawing.Size(100, 19)
         Me.TextBox1.TabIndex = 7
@@ -115,7 +115,7 @@ Partial Class FEM3VRPos1
         'Button1
         '
         Me.Button1.BackColor = System.Drawing.Color.Lime
-        Me.Button1.Location = New System.Drawing.Point(16, 216)
+        Me.Button1.Location = New System.Drawing.Point(16, 160)
         Me.Button1.Name = "Button1"
         Me.Button1.Size = New System.Drawing.Size(72, 24)
         Me.Button1.TabIndex = 8
@@ -125,7 +125,7 @@ Partial Class FEM3VRPos1
         'Button2
         '
         Me.Button2.BackColor = System.Drawing.SystemColors.GradientInactiveCaption
-        Me.Button2.Location = New System.Drawing.Point(96, 216)
+        Me.Button2.Location = New System.Drawing.Point(96, 160)
         Me.Button2.Name = "Button2"
         Me.Button2.Size = New System.Drawing.Size(72, 24)
         Me.Button2.TabIndex = 9
@@ -141,8 +141,7 @@ Partial Class FEM3VRPos1
         '
         'FEM3VRPos1
         '
-        Me.AutoScaleDimensions = New System.Drawing.SizeF(6.0!, 12.0!)
-        Me.AutoScaleMode = System.Windows.Forms.AutoScaleMode.Font
+        Me.AutoScaleBaseSize = New System.Drawing.Size(5, 12)
         Me.ClientSize = New System.Drawing.Size(796, 488)
         Me.Controls.Add(Me.Label5)
         Me.Controls.Add(Me.Button2)

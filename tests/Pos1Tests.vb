@@ -1,30 +1,34 @@
 '等高線図・変位図（FEM3VRPos1）：主画面と同じく FEM3VRPost から開き、ステップを選んで作画する
 Public Class Pos1Tests
 
-    '例題の .rep（入力ファイル .dat と対）
-    Private Shared Function RepFiles() As String()
-        Dim d As String = AppDomain.CurrentDomain.BaseDirectory
-        Do Until Directory.Exists(Path.Combine(d, "examples"))
-            d = Path.GetDirectoryName(d.TrimEnd(Path.DirectorySeparatorChar))
-        Loop
-        Return Directory.GetFiles(Path.Combine(d, "examples"), "*.rep")
+    Private Shared ReadOnly Examples As String = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../examples"))
+
+    '例題を一時フォルダへ写し、主画面の「計算実行」で .rep を作る（入力ファイル名を返す）
+    Private Shared Function RunExample(ByVal name As String) As String
+        Dim dir As String = Path.Combine(Path.GetTempPath(), "fem3vr-pos1")
+        Directory.CreateDirectory(dir)
+        File.Copy(Path.Combine(Examples, "beam-struct.dat"), Path.Combine(dir, "beam-struct.dat"), True)
+        File.Copy(Path.Combine(Examples, name), Path.Combine(dir, name), True)
+        KindBatch = 1
+        Dim main As New FEM3VRMain
+        main.Show()
+        main.TextBox1.Text = Path.Combine(dir, name)
+        main.ComboBox1.SelectedIndex = 0
+        main.Button2.PerformClick()
+        main.Close()
+        Return Path.Combine(dir, name)
     End Function
 
-    'FEM3VRPost の「開始」で開いた FEM3VRPos1
-    Private Shared Function OpenPos1(ByVal rep As String, ByVal kind As Integer) As FEM3VRPos1
-        KindPost = kind
-        KindBatch = 1
-        Fm = Path.ChangeExtension(rep, ".dat")
-        Fy = rep
-        Dim post As New FEM3VRPost
-        post.Show()
-        post.TextBox1.Text = Fm
-        post.TextBox2.Text = Fy
+    '主画面の post ボタン（KindPost kind）から FEM3VRPost の「開始」で開いた FEM3VRPos1
+    Private Shared Function OpenPos1(ByVal dat As String, ByVal kind As Integer) As FEM3VRPos1
+        Dim main As New FEM3VRMain
+        main.Show()
+        main.TextBox1.Text = dat
+        CType(main.Controls("Button" & (kind + 2)), Button).PerformClick()
+        main.Close()
+        Dim post As FEM3VRPost = Application.OpenForms.OfType(Of FEM3VRPost).Single()
         post.Button1.PerformClick()
-        For Each f As Form In Application.OpenForms
-            If TypeOf f Is FEM3VRPos1 Then Return f
-        Next
-        Return Nothing
+        Return Application.OpenForms.OfType(Of FEM3VRPos1).Single()
     End Function
 
     '結果ファイルのステップ kstep のブロック marker（＜変位データ＞、＜応力データ＞）の節点値（列 1～）
@@ -64,9 +68,10 @@ Public Class Pos1Tests
 
     <Fact>
     Public Sub ContourPlotDrawsChosenStepAndVariable()
-        For Each rep As String In RepFiles()
-            Dim fm1 As FEM3VRPos1 = OpenPos1(rep, 1)
-            Assert.NotNull(fm1)
+        For Each dat As String In {"beam-time.dat", "beam-freq.dat"}
+            dat = RunExample(dat)
+            Dim rep As String = Path.ChangeExtension(dat, ".rep")
+            Dim fm1 As FEM3VRPos1 = OpenPos1(dat, 1)
             fm1.ComboBox1.SelectedIndex = 1
             fm1.ComboBox2.SelectedIndex = 3      'σx
             fm1.Button1.PerformClick()
@@ -85,9 +90,10 @@ Public Class Pos1Tests
 
     <Fact>
     Public Sub DisplacementPlotDrawsDisplacedMesh()
-        For Each rep As String In RepFiles()
-            Dim fm1 As FEM3VRPos1 = OpenPos1(rep, 2)
-            Assert.NotNull(fm1)
+        For Each dat As String In {"beam-time.dat", "beam-freq.dat"}
+            dat = RunExample(dat)
+            Dim rep As String = Path.ChangeExtension(dat, ".rep")
+            Dim fm1 As FEM3VRPos1 = OpenPos1(dat, 2)
             fm1.ComboBox1.SelectedIndex = 1
             fm1.TextBox1.Text = "50"
             fm1.Button1.PerformClick()
