@@ -72,6 +72,9 @@ Public Class Pos1Tests
             dat = RunExample(dat)
             Dim rep As String = Path.ChangeExtension(dat, ".rep")
             Dim fm1 As FEM3VRPos1 = OpenPos1(dat, 1)
+            '初めは結果ファイルの最後のステップ
+            Dim last As String = File.ReadAllLines(rep).Last(Function(x) x.StartsWith("＜時間メッシュ番号") Or x.StartsWith("＜周期内メッシュ番号"))
+            Assert.Equal(CInt(last.Split(",")(1)), Kstep)
             fm1.ComboBox1.SelectedIndex = 1
             fm1.ComboBox2.SelectedIndex = 3      'σx
             fm1.Button1.PerformClick()
