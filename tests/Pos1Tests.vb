@@ -16,6 +16,10 @@ Public Class Pos1Tests
         main.ComboBox1.SelectedIndex = 0
         main.Button2.PerformClick()
         main.Close()
+        '計算フォームは Load の中で閉じるが、Mono では OpenForms に残る
+        For Each f As FEM3VRCal3 In Application.OpenForms.OfType(Of FEM3VRCal3).ToList()
+            f.Dispose()
+        Next
         Return Path.Combine(dir, name)
     End Function
 
