@@ -5,7 +5,6 @@
 ''' </summary>
 Public Class CalcTests
 
-    Private Shared ReadOnly ExDir As String = Path.GetFullPath(Path.Combine(AppContext.BaseDirectory, "../../../../examples"))
     Private Shared ReadOnly WorkDir As String = Path.Combine(Path.GetTempPath(), "FEM3VRCalcTests" & Diagnostics.Process.GetCurrentProcess().Id)
 
     '局所節点1～20の自然座標（構造データの節点番号＝局所節点番号）
@@ -72,7 +71,7 @@ Public Class CalcTests
         End Sub
     End Class
 
-    '計算中に開いたメッセージボックスの見出しと、フォームで起きた例外の名前
+    '計算中に開いたメッセージボックスの「見出し|本文」と、フォームで起きた例外の名前
     Private Shared ReadOnly Dialogs As New List(Of String)
 
     Shared Sub New()
@@ -81,32 +80,14 @@ Public Class CalcTests
 
     '開始フォームで入力データファイル f を解法 solver（0:CG 1:ICCG 2:スカイライン）で計算し、結果ファイルの行を返す
     Private Shared Function RunMain(ByVal f As String, ByVal solver As Integer, Optional ByVal finish As Integer = 1) As String()
-        Dim fm As New FEM3VRMain
-        Dim tm As New System.Windows.Forms.Timer With {.Interval = 200}
-        AddHandler tm.Tick, AddressOf AnswerDialogs
-        KindBatch = 1 : Kfinish = 0 : Dialogs.Clear()
-        fm.Show()
-        fm.TextBox1.Text = f
-        fm.ComboBox1.SelectedIndex = solver
-        tm.Start()
-        fm.Button2.PerformClick()
-        tm.Stop()
-        fm.Close()
-        Assert.Equal(finish, Kfinish)
+        Dialogs.Clear()
+        Using a As New Answerer
+            Assert.Equal(finish, TestSupport.RunMain(f, solver))
+            Dialogs.InsertRange(0, a.Messages)
+        End Using
         If finish = 0 Then Return Nothing
         Return File.ReadAllLines(Path.ChangeExtension(f, ".rep"))
     End Function
-
-    'このプログラムのフォームでないもの（メッセージボックス）を、見出しを記録して閉じる
-    Private Shared Sub AnswerDialogs(ByVal sender As Object, ByVal e As EventArgs)
-        Dim fs As New List(Of Form)
-        For Each f As Form In Application.OpenForms
-            If f.GetType().Assembly IsNot GetType(FEM3VRMain).Assembly Then fs.Add(f)
-        Next
-        For Each f In fs
-            Dialogs.Add(f.Text) : f.Close()
-        Next
-    End Sub
 
     '最大値表の項目 name（δX など）の最大値と時間
     Private Shared Function MaxValue(ByVal rep() As String, ByVal name As String, Optional ByRef t As Single = 0) As Single
@@ -140,7 +121,7 @@ Public Class CalcTests
         Dim rep() As String, t As Single
         Directory.CreateDirectory(WorkDir)
         For Each f In {"beam-struct.dat", "beam-time.dat", "beam-freq.dat"}
-            File.Copy(Path.Combine(ExDir, f), Path.Combine(WorkDir, f), True)
+            File.Copy(Path.Combine(Examples, f), Path.Combine(WorkDir, f), True)
         Next
         rep = RunMain(Path.Combine(WorkDir, "beam-time.dat"), solver)
         Assert.Equal("解析種類：一般応答", rep(3))
@@ -188,7 +169,7 @@ Public Class CalcTests
     <InlineData(2)>
     Public Sub StaticBarGivesHandResults(ByVal solver As Integer)
         Directory.CreateDirectory(WorkDir)
-        File.Copy(Path.Combine(ExDir, "beam-struct.dat"), Path.Combine(WorkDir, "beam-struct.dat"), True)
+        File.Copy(Path.Combine(Examples, "beam-struct.dat"), Path.Combine(WorkDir, "beam-struct.dat"), True)
         Dim d As New InputData With {.KindSLoad = 1, .Struct = "beam-struct.dat", .Mat = "2E+11, 0, 77000"}
         d.BoundS.Add("1, 5, 1, 1, 1, 0, 0, 0")
         d.Surf.Add("4, 6, -1E+06")
@@ -267,7 +248,7 @@ Public Class CalcTests
     <Fact>
     Public Sub DamperAcrossElementsGivesSameResponseInBothForms()
         Directory.CreateDirectory(WorkDir)
-        File.Copy(Path.Combine(ExDir, "beam-struct.dat"), Path.Combine(WorkDir, "beam-struct.dat"), True)
+        File.Copy(Path.Combine(Examples, "beam-struct.dat"), Path.Combine(WorkDir, "beam-struct.dat"), True)
         Dim d As New InputData With {.KindVEqua = 1, .KindDamp = 1, .Struct = "beam-struct.dat", .Mat = "2.05E+11, 0.3, 77000", .Times = "0.006,0.0005,10,2"}
         d.BoundS.Add("1, 5, 1, 1, 1, 0, 0, 0")
         d.Damp.Add("9, 56, 0, 0, 0, 2000")
@@ -289,7 +270,7 @@ Public Class CalcTests
         d.ForceA.Add("5, 0.5, 0.5, 0, 0, -1")
         d.VibPoint(0) = "7, 0, 0, 1"
         RunMain(d.Write("outside"), solver, 0)
-        Assert.Equal("データエラー", Dialogs(0))
+        Assert.Equal("データエラー|座標位置荷重の座標が構造外にあります！", Dialogs(0))
     End Sub
 
     ''' <summary>
@@ -404,7 +385,7 @@ Public Class CalcTests
     <Fact>
     Public Sub ElemFAFindsTheElementOfAPoint()
         Dim ie As Integer, xi, eta, zeta As Single, x As Double
-        Dfile2InputU(Path.Combine(ExDir, "beam-struct.dat"))
+        Dfile2InputU(Path.Combine(Examples, "beam-struct.dat"))
         AxisCheck(1, Nelem, Rlenmax, AxisMax, AxisMin, Xdata, Ydata, Zdata)
         EpsL = Rlenmax * 0.00001F : CInc = 3 : CRed = 0.2F
         ElemFA(ie, xi, eta, zeta, 0.6, 0.03, 0.07)
@@ -425,7 +406,7 @@ Public Class CalcTests
     <Fact>
     Public Sub NodeRenumberingIsAPermutation()
         Dim mb0, mb, mb2 As Integer
-        Dfile2InputU(Path.Combine(ExDir, "beam-struct.dat"))
+        Dfile2InputU(Path.Combine(Examples, "beam-struct.dat"))
         Dim x() As Single = Xdata.Clone(), y() As Single = Ydata.Clone(), z() As Single = Zdata.Clone()
         For i = 1 To Npoint     '節点 i を ((i-1)・23 mod 56)+1 番に付け替える
             Dim n As Integer = ((i - 1) * 23) Mod Npoint + 1

@@ -1,23 +1,5 @@
 ''' <summary>開始フォーム、データファイルの読込み、結果ファイルの確認、端数処理の規則</summary>
 Public Class MainTests
-    Private Shared ReadOnly Examples As String = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../examples"))
-
-    ''' <summary>開いている MsgBox などの余分なフォームを閉じ、その文字列を集めるタイマー</summary>
-    Private Shared Function DialogCloser(ByVal keep As Form, ByVal texts As List(Of String)) As Timer
-        Dim t As New Timer With {.Interval = 300}
-        AddHandler t.Tick, Sub()
-                               For Each f As Form In Application.OpenForms.Cast(Of Form).ToList()
-                                   If f IsNot keep AndAlso f.Modal Then
-                                       'Mono の MsgBox は本文をコントロールでなく自分の文字列フィールドに持つ
-                                       texts.Add(f.Text & " " & String.Join(" ", f.GetType().GetFields(Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Where(Function(x) x.FieldType Is GetType(String)).Select(Function(x) x.GetValue(f))))
-                                       f.Close()
-                                   End If
-                               Next
-                           End Sub
-        t.Start()
-        Return t
-    End Function
-
     <Fact>
     Public Sub PostButtonsOpenPostWithTheirTitle()
         Dim names() As String = {"等高線図の作成", "変位図の作成", "グラフデータの作成", "アニメーションの設定",
@@ -43,16 +25,16 @@ Public Class MainTests
         Directory.CreateDirectory(dir)
         Dim f As String = Path.Combine(dir, "nostruct.dat")
         File.WriteAllText(f, File.ReadAllText(Path.Combine(Examples, "beam-time.dat")).Replace("beam-struct.dat", "none.dat"))
-        Dim texts As New List(Of String)
         Dim ncal As Integer = Application.OpenForms.OfType(Of FEM3VRCal3).Count()
         Dim main As New FEM3VRMain
         main.Show()
         main.TextBox1.Text = f
-        Using DialogCloser(main, texts)
+        Using a As New Answerer
             main.Button2.PerformClick()
+            main.Close()
+            Assert.Equal(1, a.Messages.Count)
+            Assert.StartsWith("ファイルエラー|構造データファイルを読み込めません！" & Cr & Path.Combine(dir, "none.dat"), a.Messages(0))
         End Using
-        main.Close()
-        Assert.Contains(texts, Function(s) s.Contains("構造データファイルを読み込めません！") And s.Contains(Path.Combine(dir, "none.dat")))
         Assert.Equal(ncal, Application.OpenForms.OfType(Of FEM3VRCal3).Count())
     End Sub
 

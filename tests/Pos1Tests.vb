@@ -1,27 +1,12 @@
 '等高線図・変位図（FEM3VRPos1）：主画面と同じく FEM3VRPost から開き、ステップを選んで作画する
+<Collection("例題の計算結果")>
 Public Class Pos1Tests
 
-    Private Shared ReadOnly Examples As String = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../examples"))
+    Private ReadOnly fx As ExampleResults
 
-    '例題を一時フォルダへ写し、主画面の「計算実行」で .rep を作る（入力ファイル名を返す）
-    Private Shared Function RunExample(ByVal name As String) As String
-        Dim dir As String = Path.Combine(Path.GetTempPath(), "fem3vr-pos1")
-        Directory.CreateDirectory(dir)
-        File.Copy(Path.Combine(Examples, "beam-struct.dat"), Path.Combine(dir, "beam-struct.dat"), True)
-        File.Copy(Path.Combine(Examples, name), Path.Combine(dir, name), True)
-        KindBatch = 1
-        Dim main As New FEM3VRMain
-        main.Show()
-        main.TextBox1.Text = Path.Combine(dir, name)
-        main.ComboBox1.SelectedIndex = 0
-        main.Button2.PerformClick()
-        main.Close()
-        '計算フォームは Load の中で閉じるが、Mono では OpenForms に残る
-        For Each f As FEM3VRCal3 In Application.OpenForms.OfType(Of FEM3VRCal3).ToList()
-            f.Dispose()
-        Next
-        Return Path.Combine(dir, name)
-    End Function
+    Public Sub New(f As ExampleResults)
+        fx = f
+    End Sub
 
     '主画面の post ボタン（KindPost kind）から FEM3VRPost の「開始」で開いた FEM3VRPos1
     Private Shared Function OpenPos1(ByVal dat As String, ByVal kind As Integer) As FEM3VRPos1
@@ -72,8 +57,7 @@ Public Class Pos1Tests
 
     <Fact>
     Public Sub ContourPlotDrawsChosenStepAndVariable()
-        For Each dat As String In {"beam-time.dat", "beam-freq.dat"}
-            dat = RunExample(dat)
+        For Each dat As String In {fx.Dat("beam-time"), fx.Dat("beam-freq")}
             Dim rep As String = Path.ChangeExtension(dat, ".rep")
             Dim fm1 As FEM3VRPos1 = OpenPos1(dat, 1)
             '初めは結果ファイルの最後のステップ
@@ -97,8 +81,7 @@ Public Class Pos1Tests
 
     <Fact>
     Public Sub DisplacementPlotDrawsDisplacedMesh()
-        For Each dat As String In {"beam-time.dat", "beam-freq.dat"}
-            dat = RunExample(dat)
+        For Each dat As String In {fx.Dat("beam-time"), fx.Dat("beam-freq")}
             Dim rep As String = Path.ChangeExtension(dat, ".rep")
             Dim fm1 As FEM3VRPos1 = OpenPos1(dat, 2)
             fm1.ComboBox1.SelectedIndex = 1

@@ -1,97 +1,11 @@
 ''' <summary>後処理（KindPost 3、6、7 と FEM3VRPost の読込み）を例題の計算結果で確かめる</summary>
+<Collection("例題の計算結果")>
 Public Class PostTests
-    Implements IClassFixture(Of PostTests.Results)
-    Private ReadOnly fx As Results
+    Private ReadOnly fx As ExampleResults
 
-    Public Sub New(f As Results)
+    Public Sub New(f As ExampleResults)
         fx = f
     End Sub
-
-    ''' <summary>
-    ''' 後処理のテストで共有する計算結果：例題の入力データを一時フォルダへ写し、主フォームから計算して .rep を作る。
-    ''' beam-time11 は beam-time の出力時間間隔の倍率を 11 にしたもの（60 ステップが 11 で割り切れない）
-    ''' </summary>
-    Public Class Results
-        Implements IDisposable
-        Public ReadOnly Dir As String = Path.Combine(Path.GetTempPath(), "FEM3VRPostTests")
-        Public ReadOnly Names As String() = {"beam-time", "beam-time11", "beam-freq"}
-
-        Public Sub New()
-            Dim ex As String = Path.GetFullPath(Path.Combine(AppContext.BaseDirectory, "../../../../examples"))
-            Directory.CreateDirectory(Dir)
-            For Each f In {"beam-struct", "beam-time", "beam-freq"}
-                File.Copy(Path.Combine(ex, f & ".dat"), Dat(f), True)
-            Next
-            File.WriteAllText(Dat("beam-time11"), File.ReadAllText(Dat("beam-time")).Replace("出力時間間隔の倍率,2", "出力時間間隔の倍率,11"))
-            KindBatch = 1
-            For Each n In Names
-                Dim m As New FEM3VRMain
-                m.Show()
-                m.TextBox1.Text = Dat(n)
-                m.ComboBox1.SelectedIndex = 2
-                Kfinish = 0
-                m.Button2.PerformClick()
-                m.Close()
-                If Kfinish <> 1 Then Throw New Exception(n & " の計算が終わりません")
-            Next
-        End Sub
-
-        Public Function Dat(n As String) As String
-            Return Path.Combine(Dir, n & ".dat")
-        End Function
-
-        Public Function Rep(n As String) As String
-            Return Path.Combine(Dir, n & ".rep")
-        End Function
-
-        Public Sub Dispose() Implements IDisposable.Dispose
-            Directory.Delete(Dir, True)
-        End Sub
-    End Class
-
-    ''' <summary>
-    ''' メッセージボックスとファイルダイアログにタイマーで答える（Mono ではどちらもフォーム）。
-    ''' メッセージは「見出し|本文」で Messages へ。ファイルダイアログにはファイル名 FileName を入れて開く・保存を押す
-    ''' </summary>
-    Public Class Answerer
-        Implements IDisposable
-        Public ReadOnly Messages As New List(Of String)
-        Public FileName As String = ""
-        Private ReadOnly Done As New HashSet(Of Form)
-        Private WithEvents Tm As New Timer With {.Interval = 30}
-
-        Public Sub New()
-            Tm.Start()
-        End Sub
-
-        Private Sub Tm_Tick(sender As Object, e As EventArgs) Handles Tm.Tick
-            Dim f As Form = Nothing
-            For Each o As Form In Application.OpenForms
-                If o.Visible AndAlso Not Done.Contains(o) AndAlso (o.GetType().Name = "MessageBoxForm" OrElse o.GetType().Name = "DialogForm") Then f = o
-            Next
-            If f Is Nothing Then Exit Sub
-            Done.Add(f)
-            AddHandler f.VisibleChanged, Sub() Done.Remove(f)
-            If f.GetType().Name = "MessageBoxForm" Then
-                Messages.Add(f.Text & "|" & CStr(f.GetType().GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(f)))
-                For Each b As Control In f.Controls
-                    If b.Text.Replace("&", "") = "Yes" Or b.Text.Replace("&", "") = "OK" Then f.BeginInvoke(New Action(AddressOf CType(b, Button).PerformClick))
-                Next
-            Else
-                For Each b As Control In f.Controls
-                    If TypeOf b Is ComboBox AndAlso CType(b, ComboBox).DropDownStyle = ComboBoxStyle.DropDown Then b.Text = FileName
-                Next
-                For Each b As Control In f.Controls
-                    If b.Text = "Open" Or b.Text = "Save" Then f.BeginInvoke(New Action(AddressOf CType(b, Button).PerformClick))
-                Next
-            End If
-        End Sub
-
-        Public Sub Dispose() Implements IDisposable.Dispose
-            Tm.Stop()
-            Tm.Dispose()
-        End Sub
-    End Class
 
     ''' <summary>主フォームに入力データを入れて後処理のボタン（Button3～9）を押し、開いた FEM3VRPost を返す</summary>
     Private Function OpenPost(n As String, button As Integer) As FEM3VRPost
