@@ -230,4 +230,31 @@ Public Class PostTests
         Assert.True(p.Visible)
         p.Close()
     End Sub
+
+    <Fact>
+    Public Sub FrequencyAnalysisWritesTheSpectrumOfANode()
+        Dim g As String = Path.Combine(fx.Dir, "freq.txt")
+        Dim p As FEM3VRPost = OpenPost("beam-time", 7)
+        p.Button1.PerformClick()
+        Dim pf As FEM3VRPosF = Opened(Of FEM3VRPosF)()
+        pf.TextBox2.Text = g
+        Using a As New Answerer
+            pf.TextBox1.Text = "57"
+            pf.Button1.PerformClick()
+            pf.TextBox1.Text = "55"
+            pf.Button1.PerformClick()
+            Assert.Equal({"入力エラー|節点番号が間違っています！", "計算終了|周波数分析データをファイル出力しました。"}, a.Messages)
+        End Using
+        pf.Close()
+        '節点55の δZ の31時刻（0.001 s 間隔）：振動数 k/0.031 の片側振幅 A(k)、k = 0～15。
+        '平均は A(0)、パーセバルの等式 Σu² = 31·(A(0)² + ΣA(k)²/2)
+        Dim u As Double() = NodeRows(File.ReadAllLines(fx.Rep("beam-time")), 55).Select(Function(x) CDbl(x(3))).ToArray()
+        Dim w As String() = File.ReadAllLines(g)
+        Assert.Equal({"節点番号, 55", "振動数、δZ振幅"}, w.Skip(4).Take(2))
+        Assert.Equal(6 + 16 + 1, w.Length)
+        Dim f As Single()() = w.Skip(6).Take(16).Select(Function(x) Nums(x)).ToArray()
+        Assert.Equal(3 / 0.031, f(3)(0), 2)
+        Assert.Equal(Math.Abs(u.Average()), f(0)(1), 8)
+        Assert.Equal(u.Sum(Function(x) x * x), 31 * (f(0)(1) ^ 2 + f.Skip(1).Sum(Function(x) CDbl(x(1)) ^ 2 / 2)), 12)
+    End Sub
 End Class
