@@ -53,16 +53,28 @@ Public Class ViewTests
         SurfSort(1, Nelem)
     End Sub
 
-    ''' <summary>開いているフォームのうち keep 以外（メッセージボックス等）を閉じるタイマー</summary>
-    Private Shared Function Closer(ByVal ParamArray keep() As Form) As Timer
+    '応答したダイアログの見出し
+    Private Shared Captions As New List(Of String)
+
+    ''' <summary>
+    ''' keep 以外の開いているフォーム（メッセージボックス、ファイルダイアログ）に、肯定のボタン
+    ''' （Save、Yes、OK）を押して答えるタイマー。ボタンがなければ閉じる
+    ''' </summary>
+    Private Shared Function Answer(ByVal ParamArray keep() As Form) As Timer
         Dim t As New Timer With {.Interval = 300}
+        Captions.Clear()
         AddHandler t.Tick, Sub()
                                Dim fs As New List(Of Form)
                                For Each f As Form In Application.OpenForms
                                    If Array.IndexOf(keep, f) < 0 Then fs.Add(f)
                                Next
                                For Each f As Form In fs
-                                   f.Close()
+                                   Captions.Add(f.Text)
+                                   Dim b As Button = Nothing
+                                   For Each c As Control In f.Controls
+                                       If TypeOf c Is Button AndAlso Array.IndexOf({"Save", "Yes", "OK", "はい"}, c.Text.Replace("&", "")) >= 0 Then b = c
+                                   Next
+                                   If b Is Nothing Then f.Close() Else f.BeginInvoke(New MethodInvoker(AddressOf b.PerformClick))
                                Next
                            End Sub
         t.Start()
@@ -163,11 +175,96 @@ Public Class ViewTests
         'X = 0.2 より大きい側を残す：重心 X = 1 の要素3だけが残る（要素2の重心は0）
         Ctl(fm, "TextBox1").Text = "0.2"
         Ctl(fm, "RadioButton5").Checked = True
-        Dim t As Timer = Closer(fm)
+        Dim t As Timer = Answer(fm)
         Ctl(fm, "Button1").PerformClick()
         t.Stop()
         Assert.Equal({0, 0, 1}, {KdrawElem(1), KdrawElem(2), KdrawElem(3)})
         Assert.Equal({1, 1, 2}, {KE3DCut(1), KE3DCut(2), KE3DCut(3)})
     End Sub
+
+    ''' <summary>計算結果ファイルの書式で、読み込んだメッシュの片持ち梁の曲げ振動（Z方向）を書く</summary>
+    Private Shared Sub WriteRep(ByVal fy As String)
+        Dim L As New List(Of String) From {"＜＜ＭＫ型3D振動応答解析の結果＞＞", Title, "＜パラメーター条件＞",
+            "計算打切り時間," & Str(TimeMax), "計算時間間隔," & Str(DTime), "振動外力時間間隔の倍率, 10", "出力時間間隔の倍率," & Str(Nstep)}
+        Dim kmax As Integer = Int(TimeMax / DTime + 0.001)
+        For ks = 0 To kmax Step Nstep
+            Dim t As Single = ks * DTime
+            L.AddRange({New String("-"c, 55), "＜時間メッシュ番号、時間＞," & Str(ks) & "," & Str(t), "＜振動外力データ＞", "  なし",
+                        "＜変位データ＞", "時間、節点番号、δX、δY、δZ"})
+            For ip = 1 To Npoint
+                L.Add(Str(t) & "," & Str(ip) & ", 0, 0," & Str(0.001 * Math.Sin(200 * t) * Xdata(ip) ^ 2))
+            Next ip
+            L.AddRange({"＜応力データ＞", "時間、節点番号、σx、σy、σz、τxy、τyz、τzx、σmax、σmin、τmax、σmises"})
+            For ip = 1 To Npoint
+                L.Add(Str(t) & "," & Str(ip) & ", 0, 0, 0, 0, 0, 0, 0, 0, 0, 0")
+            Next ip
+        Next ks
+        L.AddRange({New String("-"c, 55), "＜最大値データ＞", "注）", "変数項目、  最大値、          節点番号、   時間"})
+        For Each s As String In {"δX", "δY", "δZ", "σx", "σy", "σz", "τxy", "τyz", "τzx", "σmax", "σmin", "τmax", "σmises"}
+            L.Add(s & ",   0.001,   56,   0.01")
+        Next
+        L.Add("END")
+        File.WriteAllLines(fy, L)
+    End Sub
+
+    <Fact>
+    Public Sub AnimationPlaysAndSavesOneJpegPerFrame()
+        Dim dir As String = Path.Combine(Path.GetTempPath(), "fem3view")
+        If Directory.Exists(dir) Then Directory.Delete(dir, True)
+        Directory.CreateDirectory(dir)
+        For Each f As String In {"beam-time.dat", "beam-struct.dat"}
+            File.Copy(Path.Combine("..", "..", "..", "..", "examples", f), Path.Combine(dir, f))
+        Next
+        Dim fdat As String = Path.Combine(dir, "beam-time.dat")
+        DfileInputU(fdat)
+        Dfile2InputU(Fstruct)
+        WriteRep(Path.Combine(dir, "beam-time.rep"))
+        '主画面 → アニメーションの設定（KindPost 4）→ FEM3VRPos9
+        Kscreen = 1 : KindBatch = 1 : Fm = ""
+        Dim main As New FEM3VRMain()
+        main.Show()
+        Ctl(main, "TextBox1").Text = fdat
+        Ctl(main, "Button6").PerformClick()
+        Dim post As Form = Nothing, pos9 As Form = Nothing
+        For Each f As Form In Application.OpenForms
+            If TypeOf f Is FEM3VRPost Then post = f
+        Next
+        Ctl(post, "Button1").PerformClick()
+        For Each f As Form In Application.OpenForms
+            If TypeOf f Is FEM3VRPos9 Then pos9 = f
+        Next
+        Dim pic As PictureBox = Ctl(pos9, "PictureBox1")
+        Dim t As Timer = Answer(main, pos9)
+        Ctl(pos9, "TextBox7").Text = "0"
+        Ctl(pos9, "Button1").PerformClick()
+        Assert.Contains("動作終了", Captions)
+        Assert.True(NonWhite(pic.Image) > 1000)
+        '保存ファイル設定（base.jpg）と保存開始：出力ステップ 0,2,…,60 の31枚
+        Ctl(pos9, "Button6").PerformClick()
+        Ctl(pos9, "Button7").PerformClick()
+        t.Stop()
+        Dim jpg() As String = Directory.GetFiles(dir, "*.jpg")
+        Array.Sort(jpg, StringComparer.Ordinal)
+        Assert.Equal(31, jpg.Length)
+        Assert.Equal(Path.Combine(dir, "beam-time.jpg"), jpg(0))
+        Assert.Equal(Path.Combine(dir, "beam-time_0030.jpg"), jpg(30))
+        Dim img As Image = Image.FromFile(jpg(7))
+        Assert.True(NonWhite(img) > 1000)
+        Assert.NotEqual(File.ReadAllBytes(jpg(0)), File.ReadAllBytes(jpg(7)))
+        img.Dispose()
+        pos9.Close() : main.Close()
+    End Sub
+
+    '白でない画素の数
+    Private Shared Function NonWhite(ByVal img As Image) As Integer
+        Dim b As New Bitmap(img)
+        Dim n As Integer
+        For y = 0 To b.Height - 1
+            For x = 0 To b.Width - 1
+                If b.GetPixel(x, y).R < 200 Then n += 1
+            Next x
+        Next y
+        Return n
+    End Function
 
 End Class
