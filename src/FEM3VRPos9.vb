@@ -1430,6 +1430,7 @@ Public Class FEM3VRPos9
         If kerr < 0 Then
             MsgBox("結果ファイルの読み込みでエラーになりました！", MsgBoxStyle.OkOnly, "データエラー")
             Me.Close()
+            Exit Sub
         End If
         DispRateAnim(DispRatio, delta)
         TextBox4.Text = Str(DispRatio)

@@ -255,6 +255,28 @@ Public Class ViewTests
         pos9.Close() : main.Close()
     End Sub
 
+    <Fact>
+    Public Sub ResultFileEndingEarlyClosesAnimationWithMessage()
+        MakeBeam(2)
+        KAnal = 0 : TimeMax = 0.01 : DTime = 0.001 : Nstep = 2 : Kscreen = 1 : Title = "途中で切れた結果"
+        Fy = Path.Combine(Path.GetTempPath(), "fem3view-bad.rep")
+        WriteRep(Fy)
+        Dim lines As New List(Of String)(File.ReadAllLines(Fy))
+        File.WriteAllLines(Fy, lines.GetRange(0, lines.Count \ 2))
+        Dim errs As New List(Of Exception)
+        Dim h As System.Threading.ThreadExceptionEventHandler = Sub(s, e) errs.Add(e.Exception)
+        AddHandler Application.ThreadException, h
+        Dim pos9 As New FEM3VRPos9()
+        Dim t As Timer = Answer(pos9)
+        pos9.Show()
+        t.Stop()
+        RemoveHandler Application.ThreadException, h
+        'メッセージを出して閉じ、作画に進まない
+        Assert.Contains("データエラー", Captions)
+        Assert.Empty(errs)
+        Assert.True(pos9.IsDisposed)
+    End Sub
+
     '白でない画素の数
     Private Shared Function NonWhite(ByVal img As Image) As Integer
         Dim b As New Bitmap(img)
