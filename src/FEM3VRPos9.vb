@@ -593,7 +593,7 @@ Public Class FEM3VRPos9
             kh = -1
             fx = "画像枚数オーバーのため、出力終了！"
             MsgBox(fx, MsgBoxStyle.OkOnly, "画像数エラー")
-            Label4.Visible = False
+            Label7.Visible = False
             Exit Sub
         End If
         fxb = fb + fx + ".jpg"
@@ -1070,7 +1070,7 @@ Public Class FEM3VRPos9
 
                 SfileName(Fh, Fb, KK, k)
                 ' Stops saving on the first frame past 9999.
-                If KK < 0 Then Exit Sub
+                If KK < 0 Then Exit For
 
                 Fx = Fb
                 Img.Save(Fx, System.Drawing.Imaging.ImageFormat.Jpeg)
