@@ -27,12 +27,12 @@ Partial Class MouseShift
         '
         Me.Label1.Location = New System.Drawing.Point(16, 12)
         Me.Label1.Name = "Label1"
-        Me.Label1.Size = New System.Drawing.Size(488, 330)
+        Me.Label1.Size = New System.Drawing.Size(488, 236)
         Me.Label1.Text = "［マウスドラッグ（部分拡大）］" & vbCrLf &
             "　図の上で左ボタンを押したまま矩形を描き、「選択領域を拡大しますか？」に「はい」と答えると、" &
             "矩形内の要素だけを拡大して描きます。矩形内に要素がなければ「拡大する要素がありません！」と表示します。" & vbCrLf & vbCrLf &
             "［Shift＋マウスドラッグ（回転）］" & vbCrLf &
-            "　Shiftキーを押したままドラッグすると回転します（キーを離すと終了）。縦横とも50画素未満のドラッグは無視します。" & vbCrLf &
+            "　Shiftキーを押したままドラッグすると回転します（キーを離すと終了）。縦横とも50画素以下のドラッグは無視します。" & vbCrLf &
             "　・図の上端または下端の帯（高さの20%）の中で横にドラッグ：Ｚ軸回りに回転（50画素で3°）" & vbCrLf &
             "　・図の左端または右端の帯（幅の20%）の中で縦にドラッグ：水平軸回りに回転（50画素で3°）" & vbCrLf &
             "　・それ以外の場所：視線の回りに、図の中心を回るドラッグの向きと角度で回転" & vbCrLf & vbCrLf &
@@ -46,7 +46,7 @@ Partial Class MouseShift
         'Button1
         '
         Me.Button1.BackColor = System.Drawing.Color.Wheat
-        Me.Button1.Location = New System.Drawing.Point(220, 352)
+        Me.Button1.Location = New System.Drawing.Point(220, 256)
         Me.Button1.Name = "Button1"
         Me.Button1.Size = New System.Drawing.Size(80, 24)
         Me.Button1.Text = "閉じる"
@@ -55,7 +55,7 @@ Partial Class MouseShift
         'MouseShift
         '
         Me.AutoScaleBaseSize = New System.Drawing.Size(5, 12)
-        Me.ClientSize = New System.Drawing.Size(520, 388)
+        Me.ClientSize = New System.Drawing.Size(520, 292)
         Me.Controls.Add(Me.Label1)
         Me.Controls.Add(Me.Button1)
         Me.Name = "MouseShift"
