@@ -412,7 +412,7 @@ Public Class FEM3VRCal4
                                 Cmatb(JH) = Cmatb(JH) + TD12 * TC(KB)
                             End If
                         Next KB
-                        For KB = KA To 3
+                        For KB = 1 To 3
                             KC = Kcod(KB)
                             If KC > 0 Then
                                 TD = TD12 * TC(KB)
@@ -633,6 +633,7 @@ Public Class FEM3VRCal4
             If ie = 0 Then
                 MsgBox("座標位置荷重の座標が構造外にあります！", , "データエラー")
                 Close()
+                Exit Sub
             End If
             For J = 1 To N    '要素の節点番号
                 K = NNelem(ie, J)    '節点番号
@@ -1155,8 +1156,7 @@ Public Class FEM3VRCal4
                     NS = NS + 1
                 End If
             Next I
-            ' MatReduct shifts only part of Lcomp, so after any removal all Nall addresses are
-            ' renumbered consecutively.
+            ' After any removal all Nall addresses are renumbered consecutively.
             If NS > 0 Then  'Lcomp()の再設定を実行
                 NS = 0
                 For I = 1 To Npoint
@@ -1237,7 +1237,7 @@ Public Class FEM3VRCal4
 
     ''' <summary>
     ''' Builds the skyline profile row by row in renumbered node order. For node KR it finds the
-    ''' lowest renumbered node KD sharing an element or a spring with it, and K3, the first equation
+    ''' lowest renumbered node KD sharing an element, a spring or a damper with it, and K3, the first equation
     ''' number from KD onwards. Each free equation K of KR then stores K-K3+1 entries. Example: if
     ''' K3 = 4 and K = 10, column 10 holds rows 4..10 and Idiag(10) = Idiag(9) + 7. Idiag grows
     ''' cumulatively only because Lcomp numbers rise with KR.
@@ -1289,11 +1289,10 @@ Public Class FEM3VRCal4
                     End If
                 Next K1
 
-                'ばね要素から検索
-                If Nspring > 0 Then
-                    For J1 = 1 To Nspring  '取り出し
-                        I = KPspring(J1, 1)
-                        J = KPspring(J1, 2)
+                'ばね要素とダンパーから検索
+                If Nspring + Ndamp > 0 Then
+                    For J1 = 1 To Nspring + Ndamp  '取り出し
+                        If J1 <= Nspring Then I = KPspring(J1, 1) : J = KPspring(J1, 2) Else I = KPdamp(J1 - Nspring, 1) : J = KPdamp(J1 - Nspring, 2)
                         If I = KV Then
                             If J > 0 Then
                                 K = Kcomp(J)
@@ -1557,9 +1556,7 @@ Public Class FEM3VRCal4
         Dim IC, J, IR, NZ, KI, KA, KB, JH As Integer
 
         IR = Lcomp(i)
-        ' Only addresses 1..nx of Lcomp are shifted here. InitialSet1 renumbers all Nall addresses
-        ' afterwards.
-        For IC = 1 To nx
+        For IC = 1 To Nall
             If Lcomp(IC) > IR Then Lcomp(IC) = Lcomp(IC) - 1  '再設定
         Next IC
         Lcomp(i) = 0   '変数番号ｉを未使用に設定
@@ -2276,7 +2273,7 @@ Public Class FEM3VRCal4
                             TfD(IW) = TfD(IW) + s * Fs(J)
                             If J < 3 Then
                                 For KI = (J + 1) To 3
-                                    KJ = [IF] + KI - 1
+                                    KJ = [IF] + KI - J
                                     J1 = Lcomp(KJ)
                                     If J1 > 0 Then
                                         ID = Idiag(J1) - J1 + IW  '下三角列成分
@@ -2350,7 +2347,7 @@ Public Class FEM3VRCal4
         '           KindElem,Kcomp(),Lcomp(),DataMat(,),D(,)
         '           Tr(,),Sgaus(),Npoint,Nstress,Eu()
         '＜出力＞    Nw(),Tp(,)
-        Dim I, J, K, N, KK, K2, I1, IA, JC As Integer
+        Dim I, J, K, N, KK, K2, KM, I1, IA, JC As Integer
         Dim CONT, NX, NG As Integer
         Dim E, rnu As Single
         Dim TP1 As Single
@@ -2391,7 +2388,7 @@ Public Class FEM3VRCal4
                 Next I1
             Next N
             'ガウス点の応力の計算
-            Call ElemMatrix(J, JC, K2, E, rnu)
+            Call ElemMatrix(J, JC, KM, E, rnu)
             'ガウス点の応力を節点へ内挿
             For N = 1 To NX
                 For I = 1 To Nstress
