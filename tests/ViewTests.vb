@@ -81,11 +81,6 @@ Public Class ViewTests
         Return t
     End Function
 
-    ''' <summary>フォームのコントロールを名前で取り出す</summary>
-    Private Shared Function Ctl(ByVal f As Form, ByVal name As String) As Object
-        Return f.Controls.Find(name, True)(0)
-    End Function
-
     <Fact>
     Public Sub SpinAboutLineOfSightKeepsEyeDirection()
         'Pos9 の Shift 回転（中央部）と同じ合成：視線に向けて傾け、回し、戻す
@@ -171,12 +166,12 @@ Public Class ViewTests
         KE3DCut(1) = 0 : KE3DCut(2) = 0 : KE3DCut(3) = 0
         Dim fm As New E3DPlaneCut()
         fm.Show()
-        Assert.Equal("0", Ctl(fm, "TextBox1").Text)
+        Assert.Equal("0", fm.TextBox1.Text)
         'X = 0.2 より大きい側を残す：重心 X = 1 の要素3だけが残る（要素2の重心は0）
-        Ctl(fm, "TextBox1").Text = "0.2"
-        Ctl(fm, "RadioButton5").Checked = True
+        fm.TextBox1.Text = "0.2"
+        fm.RadioButton5.Checked = True
         Dim t As Timer = Answer(fm)
-        Ctl(fm, "Button1").PerformClick()
+        fm.Button1.PerformClick()
         t.Stop()
         Assert.Equal({0, 0, 1}, {KdrawElem(1), KdrawElem(2), KdrawElem(3)})
         Assert.Equal({1, 1, 2}, {KE3DCut(1), KE3DCut(2), KE3DCut(3)})
@@ -223,25 +218,24 @@ Public Class ViewTests
         Kscreen = 1 : KindBatch = 1 : Fm = ""
         Dim main As New FEM3VRMain()
         main.Show()
-        Ctl(main, "TextBox1").Text = fdat
-        Ctl(main, "Button6").PerformClick()
-        Dim post As Form = Nothing, pos9 As Form = Nothing
+        main.TextBox1.Text = fdat
+        main.Button6.PerformClick()
+        Dim post As FEM3VRPost = Nothing, pos9 As FEM3VRPos9 = Nothing
         For Each f As Form In Application.OpenForms
             If TypeOf f Is FEM3VRPost Then post = f
         Next
-        Ctl(post, "Button1").PerformClick()
+        post.Button1.PerformClick()
         For Each f As Form In Application.OpenForms
             If TypeOf f Is FEM3VRPos9 Then pos9 = f
         Next
-        Dim pic As PictureBox = Ctl(pos9, "PictureBox1")
-        Dim t As Timer = Answer(main, pos9)
-        Ctl(pos9, "TextBox7").Text = "0"
-        Ctl(pos9, "Button1").PerformClick()
+                Dim t As Timer = Answer(main, pos9)
+        pos9.TextBox7.Text = "0"
+        pos9.Button1.PerformClick()
         Assert.Contains("動作終了", Captions)
-        Assert.True(NonWhite(pic.Image) > 1000)
+        Assert.True(NonWhite(pos9.PictureBox1.Image) > 1000)
         '保存ファイル設定（base.jpg）と保存開始：出力ステップ 0,2,…,60 の31枚
-        Ctl(pos9, "Button6").PerformClick()
-        Ctl(pos9, "Button7").PerformClick()
+        pos9.Button6.PerformClick()
+        pos9.Button7.PerformClick()
         t.Stop()
         Dim jpg() As String = Directory.GetFiles(dir, "*.jpg")
         Array.Sort(jpg, StringComparer.Ordinal)
