@@ -57,16 +57,16 @@ Public Class ViewTests
     Private Shared Captions As New List(Of String)
 
     ''' <summary>
-    ''' keep 以外の開いているフォーム（メッセージボックス、ファイルダイアログ）に、肯定のボタン
-    ''' （Save、Yes、OK）を押して答えるタイマー。ボタンがなければ閉じる
+    ''' このプログラムのものでない開いているフォーム（メッセージボックス、ファイルダイアログ）に、
+    ''' 肯定のボタン（Save、Yes、OK）を押して答えるタイマー。ボタンがなければ閉じる
     ''' </summary>
-    Private Shared Function Answer(ByVal ParamArray keep() As Form) As Timer
+    Private Shared Function Answer() As Timer
         Dim t As New Timer With {.Interval = 300}
         Captions.Clear()
         AddHandler t.Tick, Sub()
                                Dim fs As New List(Of Form)
                                For Each f As Form In Application.OpenForms
-                                   If Array.IndexOf(keep, f) < 0 Then fs.Add(f)
+                                   If f.GetType().Assembly IsNot GetType(FEM3VRMain).Assembly Then fs.Add(f)
                                Next
                                For Each f As Form In fs
                                    Captions.Add(f.Text)
@@ -170,38 +170,17 @@ Public Class ViewTests
         'X = 0.2 より大きい側を残す：重心 X = 1 の要素3だけが残る（要素2の重心は0）
         fm.TextBox1.Text = "0.2"
         fm.RadioButton5.Checked = True
-        Dim t As Timer = Answer(fm)
+        Dim t As Timer = Answer()
         fm.Button1.PerformClick()
         t.Stop()
         Assert.Equal({0, 0, 1}, {KdrawElem(1), KdrawElem(2), KdrawElem(3)})
         Assert.Equal({1, 1, 2}, {KE3DCut(1), KE3DCut(2), KE3DCut(3)})
     End Sub
 
-    ''' <summary>計算結果ファイルの書式で、読み込んだメッシュの片持ち梁の曲げ振動（Z方向）を書く</summary>
-    Private Shared Sub WriteRep(ByVal fy As String)
-        Dim L As New List(Of String) From {"＜＜ＭＫ型3D振動応答解析の結果＞＞", Title, "＜パラメーター条件＞",
-            "計算打切り時間," & Str(TimeMax), "計算時間間隔," & Str(DTime), "振動外力時間間隔の倍率, 10", "出力時間間隔の倍率," & Str(Nstep)}
-        Dim kmax As Integer = Int(TimeMax / DTime + 0.001)
-        For ks = 0 To kmax Step Nstep
-            Dim t As Single = ks * DTime
-            L.AddRange({New String("-"c, 55), "＜時間メッシュ番号、時間＞," & Str(ks) & "," & Str(t), "＜振動外力データ＞", "  なし",
-                        "＜変位データ＞", "時間、節点番号、δX、δY、δZ"})
-            For ip = 1 To Npoint
-                L.Add(Str(t) & "," & Str(ip) & ", 0, 0," & Str(0.001 * Math.Sin(200 * t) * Xdata(ip) ^ 2))
-            Next ip
-            L.AddRange({"＜応力データ＞", "時間、節点番号、σx、σy、σz、τxy、τyz、τzx、σmax、σmin、τmax、σmises"})
-            For ip = 1 To Npoint
-                L.Add(Str(t) & "," & Str(ip) & ", 0, 0, 0, 0, 0, 0, 0, 0, 0, 0")
-            Next ip
-        Next ks
-        L.AddRange({New String("-"c, 55), "＜最大値データ＞", "注）", "変数項目、  最大値、          節点番号、   時間"})
-        For Each s As String In {"δX", "δY", "δZ", "σx", "σy", "σz", "τxy", "τyz", "τzx", "σmax", "σmin", "τmax", "σmises"}
-            L.Add(s & ",   0.001,   56,   0.01")
-        Next
-        L.Add("END")
-        File.WriteAllLines(fy, L)
-    End Sub
-
+    ''' <summary>
+    ''' 例題（片持ち梁の一般応答）を主画面で計算し、アニメーションの設定 → FEM3VRPos9 で開始（全出力ステップ）、
+    ''' 保存ファイル設定と保存開始で1ステップ1枚の JPEG（base.jpg、base_0001.jpg…）を書く
+    ''' </summary>
     <Fact>
     Public Sub AnimationPlaysAndSavesOneJpegPerFrame()
         Dim dir As String = Path.Combine(Path.GetTempPath(), "fem3view")
@@ -210,15 +189,12 @@ Public Class ViewTests
         For Each f As String In {"beam-time.dat", "beam-struct.dat"}
             File.Copy(Path.Combine("..", "..", "..", "..", "examples", f), Path.Combine(dir, f))
         Next
-        Dim fdat As String = Path.Combine(dir, "beam-time.dat")
-        DfileInputU(fdat)
-        Dfile2InputU(Fstruct)
-        WriteRep(Path.Combine(dir, "beam-time.rep"))
-        '主画面 → アニメーションの設定（KindPost 4）→ FEM3VRPos9
-        Kscreen = 1 : KindBatch = 1 : Fm = ""
+        Kscreen = 1 : KindBatch = 1
+        Dim t As Timer = Answer()
         Dim main As New FEM3VRMain()
         main.Show()
-        main.TextBox1.Text = fdat
+        main.TextBox1.Text = Path.Combine(dir, "beam-time.dat")
+        main.Button2.PerformClick()
         main.Button6.PerformClick()
         Dim post As FEM3VRPost = Nothing, pos9 As FEM3VRPos9 = Nothing
         For Each f As Form In Application.OpenForms
@@ -228,12 +204,11 @@ Public Class ViewTests
         For Each f As Form In Application.OpenForms
             If TypeOf f Is FEM3VRPos9 Then pos9 = f
         Next
-                Dim t As Timer = Answer(main, pos9)
         pos9.TextBox7.Text = "0"
         pos9.Button1.PerformClick()
         Assert.Contains("動作終了", Captions)
         Assert.True(NonWhite(pos9.PictureBox1.Image) > 1000)
-        '保存ファイル設定（base.jpg）と保存開始：出力ステップ 0,2,…,60 の31枚
+        '出力ステップ 0,2,…,60 の31枚
         pos9.Button6.PerformClick()
         pos9.Button7.PerformClick()
         t.Stop()
@@ -249,23 +224,21 @@ Public Class ViewTests
         pos9.Close() : main.Close()
     End Sub
 
+    ''' <summary>結果ファイルが途中で切れていれば、メッセージを出して閉じ、作画に進まない</summary>
     <Fact>
     Public Sub ResultFileEndingEarlyClosesAnimationWithMessage()
         MakeBeam(2)
-        KAnal = 0 : TimeMax = 0.01 : DTime = 0.001 : Nstep = 2 : Kscreen = 1 : Title = "途中で切れた結果"
+        KAnal = 0 : TimeMax = 0.01 : DTime = 0.001 : Nstep = 2 : Kscreen = 1
         Fy = Path.Combine(Path.GetTempPath(), "fem3view-bad.rep")
-        WriteRep(Fy)
-        Dim lines As New List(Of String)(File.ReadAllLines(Fy))
-        File.WriteAllLines(Fy, lines.GetRange(0, lines.Count \ 2))
+        File.WriteAllLines(Fy, {"＜時間メッシュ番号、時間＞, 0, 0", "＜変位データ＞", "時間、節点番号、δX、δY、δZ"})
         Dim errs As New List(Of Exception)
         Dim h As System.Threading.ThreadExceptionEventHandler = Sub(s, e) errs.Add(e.Exception)
         AddHandler Application.ThreadException, h
         Dim pos9 As New FEM3VRPos9()
-        Dim t As Timer = Answer(pos9)
+        Dim t As Timer = Answer()
         pos9.Show()
         t.Stop()
         RemoveHandler Application.ThreadException, h
-        'メッセージを出して閉じ、作画に進まない
         Assert.Contains("データエラー", Captions)
         Assert.Empty(errs)
         Assert.True(pos9.IsDisposed)
