@@ -13,7 +13,7 @@ Public Class ViewTests
     ''' <summary>X方向に n 個並んだ 1×1×1 の要素の梁（X -n/2～n/2、Y、Z -0.5～0.5）と作画の準備</summary>
     Private Shared Sub MakeBeam(ByVal n As Integer)
         Dim num As New Dictionary(Of String, Integer)
-        Dim ne, k, key(2) As Integer
+        Dim ne, k As Integer
         Dim s As String
         Nelem = n : Npoint = 0 : Nmat = 1 : KindElem = 0
         ReDim NNelem(n, 20), NumMat(n), Xdata(20 * n), Ydata(20 * n), Zdata(20 * n)
