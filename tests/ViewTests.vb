@@ -13,7 +13,7 @@ Public Class ViewTests
     ''' <summary>X方向に n 個並んだ 1×1×1 の要素の梁（X -n/2～n/2、Y、Z -0.5～0.5）と作画の準備</summary>
     Private Shared Sub MakeBeam(ByVal n As Integer)
         Dim num As New Dictionary(Of String, Integer)
-        Dim ne, k, key(2) As Integer
+        Dim ne, k As Integer
         Dim s As String
         Nelem = n : Npoint = 0 : Nmat = 1 : KindElem = 0
         ReDim NNelem(n, 20), NumMat(n), Xdata(20 * n), Ydata(20 * n), Zdata(20 * n)
@@ -53,25 +53,32 @@ Public Class ViewTests
         SurfSort(1, Nelem)
     End Sub
 
-    ''' <summary>開いているフォームのうち keep 以外（メッセージボックス等）を閉じるタイマー</summary>
-    Private Shared Function Closer(ByVal ParamArray keep() As Form) As Timer
+    '応答したダイアログの見出し
+    Private Shared Captions As New List(Of String)
+
+    ''' <summary>
+    ''' このプログラムのものでない開いているフォーム（メッセージボックス、ファイルダイアログ）に、
+    ''' 肯定のボタン（Save、Yes、OK）を押して答えるタイマー。ボタンがなければ閉じる
+    ''' </summary>
+    Private Shared Function Answer() As Timer
         Dim t As New Timer With {.Interval = 300}
+        Captions.Clear()
         AddHandler t.Tick, Sub()
                                Dim fs As New List(Of Form)
                                For Each f As Form In Application.OpenForms
-                                   If Array.IndexOf(keep, f) < 0 Then fs.Add(f)
+                                   If f.GetType().Assembly IsNot GetType(FEM3VRMain).Assembly Then fs.Add(f)
                                Next
                                For Each f As Form In fs
-                                   f.Close()
+                                   Captions.Add(f.Text)
+                                   Dim b As Button = Nothing
+                                   For Each c As Control In f.Controls
+                                       If TypeOf c Is Button AndAlso Array.IndexOf({"Save", "Yes", "OK", "はい"}, c.Text.Replace("&", "")) >= 0 Then b = c
+                                   Next
+                                   If b Is Nothing Then f.Close() Else f.BeginInvoke(New MethodInvoker(AddressOf b.PerformClick))
                                Next
                            End Sub
         t.Start()
         Return t
-    End Function
-
-    ''' <summary>フォームのコントロールを名前で取り出す</summary>
-    Private Shared Function Ctl(ByVal f As Form, ByVal name As String) As Object
-        Return f.Controls.Find(name, True)(0)
     End Function
 
     <Fact>
@@ -159,15 +166,94 @@ Public Class ViewTests
         KE3DCut(1) = 0 : KE3DCut(2) = 0 : KE3DCut(3) = 0
         Dim fm As New E3DPlaneCut()
         fm.Show()
-        Assert.Equal("0", Ctl(fm, "TextBox1").Text)
+        Assert.Equal("0", fm.TextBox1.Text)
         'X = 0.2 より大きい側を残す：重心 X = 1 の要素3だけが残る（要素2の重心は0）
-        Ctl(fm, "TextBox1").Text = "0.2"
-        Ctl(fm, "RadioButton5").Checked = True
-        Dim t As Timer = Closer(fm)
-        Ctl(fm, "Button1").PerformClick()
+        fm.TextBox1.Text = "0.2"
+        fm.RadioButton5.Checked = True
+        Dim t As Timer = Answer()
+        fm.Button1.PerformClick()
         t.Stop()
         Assert.Equal({0, 0, 1}, {KdrawElem(1), KdrawElem(2), KdrawElem(3)})
         Assert.Equal({1, 1, 2}, {KE3DCut(1), KE3DCut(2), KE3DCut(3)})
     End Sub
+
+    ''' <summary>
+    ''' 例題（片持ち梁の一般応答）を主画面で計算し、アニメーションの設定 → FEM3VRPos9 で開始（全出力ステップ）、
+    ''' 保存ファイル設定と保存開始で1ステップ1枚の JPEG（base.jpg、base_0001.jpg…）を書く
+    ''' </summary>
+    <Fact>
+    Public Sub AnimationPlaysAndSavesOneJpegPerFrame()
+        Dim dir As String = Path.Combine(Path.GetTempPath(), "fem3view")
+        If Directory.Exists(dir) Then Directory.Delete(dir, True)
+        Directory.CreateDirectory(dir)
+        For Each f As String In {"beam-time.dat", "beam-struct.dat"}
+            File.Copy(Path.Combine("..", "..", "..", "..", "examples", f), Path.Combine(dir, f))
+        Next
+        Kscreen = 1 : KindBatch = 1
+        Dim t As Timer = Answer()
+        Dim main As New FEM3VRMain()
+        main.Show()
+        main.TextBox1.Text = Path.Combine(dir, "beam-time.dat")
+        main.Button2.PerformClick()
+        main.Button6.PerformClick()
+        Dim post As FEM3VRPost = Nothing, pos9 As FEM3VRPos9 = Nothing
+        For Each f As Form In Application.OpenForms
+            If TypeOf f Is FEM3VRPost Then post = f
+        Next
+        post.Button1.PerformClick()
+        For Each f As Form In Application.OpenForms
+            If TypeOf f Is FEM3VRPos9 Then pos9 = f
+        Next
+        pos9.TextBox7.Text = "0"
+        pos9.Button1.PerformClick()
+        Assert.Contains("動作終了", Captions)
+        Assert.True(NonWhite(pos9.PictureBox1.Image) > 1000)
+        '出力ステップ 0,2,…,60 の31枚
+        pos9.Button6.PerformClick()
+        pos9.Button7.PerformClick()
+        t.Stop()
+        Dim jpg() As String = Directory.GetFiles(dir, "*.jpg")
+        Array.Sort(jpg, StringComparer.Ordinal)
+        Assert.Equal(31, jpg.Length)
+        Assert.Equal(Path.Combine(dir, "beam-time.jpg"), jpg(0))
+        Assert.Equal(Path.Combine(dir, "beam-time_0030.jpg"), jpg(30))
+        Dim img As Image = Image.FromFile(jpg(7))
+        Assert.True(NonWhite(img) > 1000)
+        Assert.NotEqual(File.ReadAllBytes(jpg(0)), File.ReadAllBytes(jpg(7)))
+        img.Dispose()
+        pos9.Close() : main.Close()
+    End Sub
+
+    ''' <summary>結果ファイルが途中で切れていれば、メッセージを出して閉じ、作画に進まない</summary>
+    <Fact>
+    Public Sub ResultFileEndingEarlyClosesAnimationWithMessage()
+        MakeBeam(2)
+        KAnal = 0 : TimeMax = 0.01 : DTime = 0.001 : Nstep = 2 : Kscreen = 1
+        Fy = Path.Combine(Path.GetTempPath(), "fem3view-bad.rep")
+        File.WriteAllLines(Fy, {"＜時間メッシュ番号、時間＞, 0, 0", "＜変位データ＞", "時間、節点番号、δX、δY、δZ"})
+        Dim errs As New List(Of Exception)
+        Dim h As System.Threading.ThreadExceptionEventHandler = Sub(s, e) errs.Add(e.Exception)
+        AddHandler Application.ThreadException, h
+        Dim pos9 As New FEM3VRPos9()
+        Dim t As Timer = Answer()
+        pos9.Show()
+        t.Stop()
+        RemoveHandler Application.ThreadException, h
+        Assert.Contains("データエラー", Captions)
+        Assert.Empty(errs)
+        Assert.True(pos9.IsDisposed)
+    End Sub
+
+    '白でない画素の数
+    Private Shared Function NonWhite(ByVal img As Image) As Integer
+        Dim b As New Bitmap(img)
+        Dim n As Integer
+        For y = 0 To b.Height - 1
+            For x = 0 To b.Width - 1
+                If b.GetPixel(x, y).R < 200 Then n += 1
+            Next x
+        Next y
+        Return n
+    End Function
 
 End Class
