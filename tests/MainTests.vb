@@ -10,7 +10,7 @@ Public Class MainTests
         For k = 1 To 7
             Dim b As Button = main.Controls("Button" & (k + 2))
             b.PerformClick()
-            Dim post As FEM3VRPost = Application.OpenForms.OfType(Of FEM3VRPost).Single()
+            Dim post As FEM3VRPost = Application.OpenForms.OfType(Of FEM3VRPost).Last()
             Assert.Equal(k, KindPost)
             Assert.Equal(names(k - 1), post.Label1.Text)
             Assert.Equal(Path.Combine(Examples, "beam-time.rep"), post.TextBox2.Text)

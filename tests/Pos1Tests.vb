@@ -15,9 +15,9 @@ Public Class Pos1Tests
         main.TextBox1.Text = dat
         CType(main.Controls("Button" & (kind + 2)), Button).PerformClick()
         main.Close()
-        Dim post As FEM3VRPost = Application.OpenForms.OfType(Of FEM3VRPost).Single()
+        Dim post As FEM3VRPost = Application.OpenForms.OfType(Of FEM3VRPost).Last()
         post.Button1.PerformClick()
-        Return Application.OpenForms.OfType(Of FEM3VRPos1).Single()
+        Return Application.OpenForms.OfType(Of FEM3VRPos1).Last()
     End Function
 
     '結果ファイルのステップ kstep のブロック marker（＜変位データ＞、＜応力データ＞）の節点値（列 1～）

@@ -2,7 +2,13 @@
 ''' アニメーション（FEM3VRPos9）の3D作画：フォームでのアニメーションと保存、座標変換、面リスト、
 ''' 矩形による要素検索、面切断
 ''' </summary>
+<Collection("例題の計算結果")>
 Public Class ViewTests
+    Private ReadOnly fx As ExampleResults
+
+    Public Sub New(f As ExampleResults)
+        fx = f
+    End Sub
 
     '20節点要素の局所節点の位置（ξ,η,ζ）
     Private Shared ReadOnly Loc(,) As Integer = {
@@ -52,34 +58,6 @@ Public Class ViewTests
         EyeCheck(1, Nelem)
         SurfSort(1, Nelem)
     End Sub
-
-    '応答したダイアログの見出し
-    Private Shared Captions As New List(Of String)
-
-    ''' <summary>
-    ''' このプログラムのものでない開いているフォーム（メッセージボックス、ファイルダイアログ）に、
-    ''' 肯定のボタン（Save、Yes、OK）を押して答えるタイマー。ボタンがなければ閉じる
-    ''' </summary>
-    Private Shared Function Answer() As Timer
-        Dim t As New Timer With {.Interval = 300}
-        Captions.Clear()
-        AddHandler t.Tick, Sub()
-                               Dim fs As New List(Of Form)
-                               For Each f As Form In Application.OpenForms
-                                   If f.GetType().Assembly IsNot GetType(FEM3VRMain).Assembly Then fs.Add(f)
-                               Next
-                               For Each f As Form In fs
-                                   Captions.Add(f.Text)
-                                   Dim b As Button = Nothing
-                                   For Each c As Control In f.Controls
-                                       If TypeOf c Is Button AndAlso Array.IndexOf({"Save", "Yes", "OK", "はい"}, c.Text.Replace("&", "")) >= 0 Then b = c
-                                   Next
-                                   If b Is Nothing Then f.Close() Else f.BeginInvoke(New MethodInvoker(AddressOf b.PerformClick))
-                               Next
-                           End Sub
-        t.Start()
-        Return t
-    End Function
 
     <Fact>
     Public Sub SpinAboutLineOfSightKeepsEyeDirection()
@@ -170,9 +148,9 @@ Public Class ViewTests
         'X = 0.2 より大きい側を残す：重心 X = 1 の要素3だけが残る（要素2の重心は0）
         fm.TextBox1.Text = "0.2"
         fm.RadioButton5.Checked = True
-        Dim t As Timer = Answer()
-        fm.Button1.PerformClick()
-        t.Stop()
+        Using a As New Answerer
+            fm.Button1.PerformClick()
+        End Using
         Assert.Equal({0, 0, 1}, {KdrawElem(1), KdrawElem(2), KdrawElem(3)})
         Assert.Equal({1, 1, 2}, {KE3DCut(1), KE3DCut(2), KE3DCut(3)})
     End Sub
@@ -183,45 +161,33 @@ Public Class ViewTests
     ''' </summary>
     <Fact>
     Public Sub AnimationPlaysAndSavesOneJpegPerFrame()
-        Dim dir As String = Path.Combine(Path.GetTempPath(), "fem3view")
-        If Directory.Exists(dir) Then Directory.Delete(dir, True)
-        Directory.CreateDirectory(dir)
-        For Each f As String In {"beam-time.dat", "beam-struct.dat"}
-            File.Copy(Path.Combine("..", "..", "..", "..", "examples", f), Path.Combine(dir, f))
-        Next
-        Kscreen = 1 : KindBatch = 1
-        Dim t As Timer = Answer()
-        Dim main As New FEM3VRMain()
-        main.Show()
-        main.TextBox1.Text = Path.Combine(dir, "beam-time.dat")
-        main.Button2.PerformClick()
-        main.Button6.PerformClick()
-        Dim post As FEM3VRPost = Nothing, pos9 As FEM3VRPos9 = Nothing
-        For Each f As Form In Application.OpenForms
-            If TypeOf f Is FEM3VRPost Then post = f
-        Next
-        post.Button1.PerformClick()
-        For Each f As Form In Application.OpenForms
-            If TypeOf f Is FEM3VRPos9 Then pos9 = f
-        Next
-        pos9.TextBox7.Text = "0"
-        pos9.Button1.PerformClick()
-        Assert.Contains("動作終了", Captions)
-        Assert.True(NonWhite(pos9.PictureBox1.Image) > 1000)
-        '出力ステップ 0,2,…,60 の31枚
-        pos9.Button6.PerformClick()
-        pos9.Button7.PerformClick()
-        t.Stop()
-        Dim jpg() As String = Directory.GetFiles(dir, "*.jpg")
+        Kscreen = 1
+        Using a As New Answerer With {.FileName = Path.Combine(fx.Dir, "beam-time.jpg")}
+            Dim main As New FEM3VRMain()
+            main.Show()
+            main.TextBox1.Text = fx.Dat("beam-time")
+            main.Button6.PerformClick()
+            main.Close()
+            Application.OpenForms.OfType(Of FEM3VRPost).Last().Button1.PerformClick()
+            Dim pos9 As FEM3VRPos9 = Application.OpenForms.OfType(Of FEM3VRPos9).Last()
+            pos9.TextBox7.Text = "0"
+            pos9.Button1.PerformClick()
+            Assert.Contains(a.Messages, Function(m) m.StartsWith("動作終了|"))
+            Assert.True(NonWhite(pos9.PictureBox1.Image) > 1000)
+            '出力ステップ 0,2,…,60 の31枚
+            pos9.Button6.PerformClick()
+            pos9.Button7.PerformClick()
+            pos9.Close()
+        End Using
+        Dim jpg() As String = Directory.GetFiles(fx.Dir, "*.jpg")
         Array.Sort(jpg, StringComparer.Ordinal)
         Assert.Equal(31, jpg.Length)
-        Assert.Equal(Path.Combine(dir, "beam-time.jpg"), jpg(0))
-        Assert.Equal(Path.Combine(dir, "beam-time_0030.jpg"), jpg(30))
-        Dim img As Image = Image.FromFile(jpg(7))
-        Assert.True(NonWhite(img) > 1000)
+        Assert.Equal(Path.Combine(fx.Dir, "beam-time.jpg"), jpg(0))
+        Assert.Equal(Path.Combine(fx.Dir, "beam-time_0030.jpg"), jpg(30))
+        Using img As Image = Image.FromFile(jpg(7))
+            Assert.True(NonWhite(img) > 1000)
+        End Using
         Assert.NotEqual(File.ReadAllBytes(jpg(0)), File.ReadAllBytes(jpg(7)))
-        img.Dispose()
-        pos9.Close() : main.Close()
     End Sub
 
     ''' <summary>結果ファイルが途中で切れていれば、メッセージを出して閉じ、作画に進まない</summary>
@@ -235,11 +201,11 @@ Public Class ViewTests
         Dim h As System.Threading.ThreadExceptionEventHandler = Sub(s, e) errs.Add(e.Exception)
         AddHandler Application.ThreadException, h
         Dim pos9 As New FEM3VRPos9()
-        Dim t As Timer = Answer()
-        pos9.Show()
-        t.Stop()
+        Using a As New Answerer
+            pos9.Show()
+            Assert.Contains(a.Messages, Function(m) m.StartsWith("データエラー|"))
+        End Using
         RemoveHandler Application.ThreadException, h
-        Assert.Contains("データエラー", Captions)
         Assert.Empty(errs)
         Assert.True(pos9.IsDisposed)
     End Sub
