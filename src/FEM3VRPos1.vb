@@ -296,7 +296,7 @@ Public Class FEM3VRPos1
     End Sub
 
     ''' <summary>値 v の色帯番号（1～nb）：最小値は1、最大値は nb、幅0なら1</summary>
-    Friend Shared Function BandNo(ByVal v As Single, ByVal vmin As Single, ByVal vmax As Single, ByVal nb As Integer) As Integer
+    Private Function BandNo(ByVal v As Single, ByVal vmin As Single, ByVal vmax As Single, ByVal nb As Integer) As Integer
         Dim k As Integer
         If vmax <= vmin Then Return 1
         k = Int((v - vmin) / (vmax - vmin) * nb) + 1

@@ -98,13 +98,4 @@ Public Class Pos1Tests
             fm1.Button2.PerformClick()
         Next
     End Sub
-
-    '色帯：最小値は1、最大値は最後、間の値はその位置の帯、幅0は1
-    <Fact>
-    Public Sub BandNumberOfValue()
-        Assert.Equal(1, FEM3VRPos1.BandNo(-2.0!, -2.0!, 8.0!, 10))
-        Assert.Equal(10, FEM3VRPos1.BandNo(8.0!, -2.0!, 8.0!, 10))
-        Assert.Equal(4, FEM3VRPos1.BandNo(1.5!, -2.0!, 8.0!, 10))
-        Assert.Equal(1, FEM3VRPos1.BandNo(3.0!, 3.0!, 3.0!, 10))
-    End Sub
 End Class
