@@ -228,7 +228,6 @@ Public Module FEM3VR3DView
         Dim px, py, pz As Single
         Dim dist(6 * Nelem) As Single
         Dim code(6 * Nelem) As Integer
-        If KEorder Is Nothing OrElse UBound(KEorder) < 6 * Nelem Then ReDim KEorder(6 * Nelem), KSorder(6 * Nelem)
         n = 0
         For ne = k1 To k2
             If KdrawElem(ne) > 0 Then

@@ -7,12 +7,6 @@ Public Class CalcTests
 
     Private Shared ReadOnly WorkDir As String = Path.Combine(Path.GetTempPath(), "FEM3VRCalcTests" & Diagnostics.Process.GetCurrentProcess().Id)
 
-    '局所節点1～20の自然座標（構造データの節点番号＝局所節点番号）
-    Private Shared ReadOnly Corner(,) As Integer = {
-        {-1, -1, -1}, {1, -1, -1}, {1, 1, -1}, {-1, 1, -1}, {-1, -1, 1}, {1, -1, 1}, {1, 1, 1}, {-1, 1, 1},
-        {0, -1, -1}, {1, 0, -1}, {0, 1, -1}, {-1, 0, -1}, {0, -1, 1}, {1, 0, 1}, {0, 1, 1}, {-1, 0, 1},
-        {-1, -1, 0}, {1, -1, 0}, {1, 1, 0}, {-1, 1, 0}}
-
     ''' <summary>入力データファイルの内容（既定は荷重なし、ＭＫ型、一般応答）</summary>
     Private Class InputData
         Public KAnal, KindSLoad, KindVEqua, KindDamp As Integer

@@ -2,6 +2,12 @@
 Public Module TestSupport
     Public ReadOnly Examples As String = Path.GetFullPath(Path.Combine(AppContext.BaseDirectory, "../../../../examples"))
 
+    '20節点要素の局所節点1～20の自然座標（ξ,η,ζ）
+    Public ReadOnly Corner(,) As Integer = {
+        {-1, -1, -1}, {1, -1, -1}, {1, 1, -1}, {-1, 1, -1}, {-1, -1, 1}, {1, -1, 1}, {1, 1, 1}, {-1, 1, 1},
+        {0, -1, -1}, {1, 0, -1}, {0, 1, -1}, {-1, 0, -1}, {0, -1, 1}, {1, 0, 1}, {0, 1, 1}, {-1, 0, 1},
+        {-1, -1, 0}, {1, -1, 0}, {1, 1, 0}, {-1, 1, 0}}
+
     ''' <summary>
     ''' 開始フォームで入力データファイル f を解法 solver（0:CG 1:ICCG 2:スカイライン）で計算し（KindBatch 1）、
     ''' 終了の印 Kfinish を返す。計算フォームは Load の中で閉じるが Mono では OpenForms に残るので破棄する

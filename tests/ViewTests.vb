@@ -10,12 +10,6 @@ Public Class ViewTests
         fx = f
     End Sub
 
-    '20節点要素の局所節点の位置（ξ,η,ζ）
-    Private Shared ReadOnly Loc(,) As Integer = {
-        {-1, -1, -1}, {1, -1, -1}, {1, 1, -1}, {-1, 1, -1}, {-1, -1, 1}, {1, -1, 1}, {1, 1, 1}, {-1, 1, 1},
-        {0, -1, -1}, {1, 0, -1}, {0, 1, -1}, {-1, 0, -1}, {0, -1, 1}, {1, 0, 1}, {0, 1, 1}, {-1, 0, 1},
-        {-1, -1, 0}, {1, -1, 0}, {1, 1, 0}, {-1, 1, 0}}
-
     ''' <summary>X方向に n 個並んだ 1×1×1 の要素の梁（X -n/2～n/2、Y、Z -0.5～0.5）と作画の準備</summary>
     Private Shared Sub MakeBeam(ByVal n As Integer)
         Dim num As New Dictionary(Of String, Integer)
@@ -26,13 +20,13 @@ Public Class ViewTests
         For ne = 1 To n
             NumMat(ne) = 1
             For k = 1 To 20
-                s = (2 * ne - 1 + Loc(k - 1, 0)) & "," & Loc(k - 1, 1) & "," & Loc(k - 1, 2)
+                s = (2 * ne - 1 + Corner(k - 1, 0)) & "," & Corner(k - 1, 1) & "," & Corner(k - 1, 2)
                 If Not num.ContainsKey(s) Then
                     Npoint += 1
                     num.Add(s, Npoint)
-                    Xdata(Npoint) = (2 * ne - 1 + Loc(k - 1, 0)) / 2.0! - n / 2.0!
-                    Ydata(Npoint) = Loc(k - 1, 1) / 2.0!
-                    Zdata(Npoint) = Loc(k - 1, 2) / 2.0!
+                    Xdata(Npoint) = (2 * ne - 1 + Corner(k - 1, 0)) / 2.0! - n / 2.0!
+                    Ydata(Npoint) = Corner(k - 1, 1) / 2.0!
+                    Zdata(Npoint) = Corner(k - 1, 2) / 2.0!
                 End If
                 NNelem(ne, k) = num(s)
             Next k
