@@ -29,6 +29,7 @@ Partial Class FEM3VRPosF
     Friend WithEvents Button2 As System.Windows.Forms.Button
     Friend WithEvents GroupBox1 As System.Windows.Forms.GroupBox
     Friend WithEvents SaveFileDialog1 As System.Windows.Forms.SaveFileDialog
+    Friend WithEvents ProgressBar1 As System.Windows.Forms.ProgressBar
     <System.Diagnostics.DebuggerStepThrough()> _
     Private Sub InitializeComponent()
         Me.Label1 = New System.Windows.Forms.Label()
@@ -43,6 +44,7 @@ Partial Class FEM3VRPosF
         Me.Button2 = New System.Windows.Forms.Button()
         Me.GroupBox1 = New System.Windows.Forms.GroupBox()
         Me.SaveFileDialog1 = New System.Windows.Forms.SaveFileDialog()
+        Me.ProgressBar1 = New System.Windows.Forms.ProgressBar()
         Me.GroupBox1.SuspendLayout()
         Me.SuspendLayout()
         '
@@ -118,7 +120,7 @@ Partial Class FEM3VRPosF
         Me.Button1.Name = "Button1"
         Me.Button1.Size = New System.Drawing.Size(80, 24)
         Me.Button1.TabIndex = 6
-        Me.Button1.Text = "実行"
+        Me.Button1.Text = "設定"
         '
         'Button2
         '
@@ -141,10 +143,19 @@ Partial Class FEM3VRPosF
         Me.GroupBox1.TabStop = False
         Me.GroupBox1.Text = "変位の方向"
         '
+        'ProgressBar1
+        '
+        Me.ProgressBar1.Location = New System.Drawing.Point(24, 240)
+        Me.ProgressBar1.Name = "ProgressBar1"
+        Me.ProgressBar1.Size = New System.Drawing.Size(392, 17)
+        Me.ProgressBar1.TabIndex = 13
+        '
         'FEM3VRPosF
         '
         Me.AutoScaleBaseSize = New System.Drawing.Size(5, 12)
-        Me.ClientSize = New System.Drawing.Size(440, 240)
+        Me.BackColor = System.Drawing.SystemColors.ControlLightLight
+        Me.ClientSize = New System.Drawing.Size(440, 272)
+        Me.Controls.Add(Me.ProgressBar1)
         Me.Controls.Add(Me.GroupBox1)
         Me.Controls.Add(Me.Label1)
         Me.Controls.Add(Me.Label2)

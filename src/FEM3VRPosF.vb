@@ -6,6 +6,7 @@ Public Class FEM3VRPosF
 
     Private Sub FEM3VRPosF_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
         Dim s As String = ""
+        ProgressBar1.Visible = False
         If NPgraph < 1 Or NPgraph > Npoint Then NPgraph = 1
         TextBox1.Text = Str(NPgraph)
         RadioButton3.Checked = True
@@ -56,14 +57,16 @@ Public Class FEM3VRPosF
         u = DispHistory(np, kd)
         n = u.Count
         dt = DTime * Nstep
+        ProgressBar1.Visible = True
         Using sw As New System.IO.StreamWriter(TextBox2.Text)
             sw.WriteLine("＜＜3D振動応答解析結果の周波数分析データ＞＞")
             sw.WriteLine(Title)
             sw.WriteLine("［入力データファイル］," & Fm)
             sw.WriteLine("［解析結果ファイル］," & Fy)
             sw.WriteLine("節点番号," & Str(np))
-            sw.WriteLine("振動数、" & Choose(kd, "δX", "δY", "δZ") & "振幅")
-            '振幅：A(k) = (2/n)|Σ u(i)·exp(-2πi·k·i/n)|（k = 0 は 1/n）
+            sw.WriteLine("変位の方向," & Choose(kd, "δX", "δY", "δZ"))
+            sw.WriteLine("振動数（Hz）、振幅")
+            '振幅：A(k) = (2/n)|Σ u(i)·exp(-2πi·k·i/n)|（k = 0 と n/2 は 1/n）
             For k = 0 To n \ 2
                 re = 0 : im = 0
                 For i = 0 To n - 1
@@ -71,12 +74,15 @@ Public Class FEM3VRPosF
                     im -= u(i) * Math.Sin(2 * Math.PI * k * i / n)
                 Next i
                 amp = Math.Sqrt(re * re + im * im) / n
-                If k > 0 Then amp *= 2
+                If k > 0 And 2 * k < n Then amp *= 2
                 sw.WriteLine(Str(CSng(k / (n * dt))) & ",  " & Str(CSng(amp)))
+                ProgressBar1.Value = 100 * (k + 1) / (n \ 2 + 1)  ' プログレスバーの更新
+                Application.DoEvents()
             Next k
             sw.WriteLine("END")
         End Using
         MsgBox("周波数分析データをファイル出力しました。", MsgBoxStyle.OkOnly, "計算終了")
+        Me.Close()
     End Sub
 
     Private Sub Button2_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button2.Click

@@ -232,9 +232,21 @@ Public Class PostTests
     End Sub
 
     <Fact>
-    Public Sub FrequencyAnalysisWritesTheSpectrumOfANode()
+    Public Sub FrequencyAnalysisFindsTheFrequencyOfASine()
+        '節点55の δZ を振幅 0.001、振動数 5/0.031 Hz（0.001 s 間隔の31時刻で第5成分）の正弦波に置き換えた .rep
+        Dim sine As String = Path.Combine(fx.Dir, "sine.rep")
         Dim g As String = Path.Combine(fx.Dir, "freq.txt")
+        Dim r As String() = File.ReadAllLines(fx.Rep("beam-time"))
+        For i = 0 To r.Length - 1
+            If r(i) = "＜変位データ＞" Then
+                Dim d As String() = r(i + 56).Split(","c)
+                d(4) = Str(0.001 * Math.Sin(2 * Math.PI * 5 / 0.031 * CDbl(d(0))))
+                r(i + 56) = String.Join(",", d)
+            End If
+        Next
+        File.WriteAllLines(sine, r)
         Dim p As FEM3VRPost = OpenPost("beam-time", 7)
+        p.TextBox2.Text = sine
         p.Button1.PerformClick()
         Dim pf As FEM3VRPosF = Opened(Of FEM3VRPosF)()
         pf.TextBox2.Text = g
@@ -245,16 +257,11 @@ Public Class PostTests
             pf.Button1.PerformClick()
             Assert.Equal({"入力エラー|節点番号が間違っています！", "計算終了|周波数分析データをファイル出力しました。"}, a.Messages)
         End Using
-        pf.Close()
-        '節点55の δZ の31時刻（0.001 s 間隔）：振動数 k/0.031 の片側振幅 A(k)、k = 0～15。
-        '平均は A(0)、パーセバルの等式 Σu² = 31·(A(0)² + ΣA(k)²/2)
-        Dim u As Double() = NodeRows(File.ReadAllLines(fx.Rep("beam-time")), 55).Select(Function(x) CDbl(x(3))).ToArray()
         Dim w As String() = File.ReadAllLines(g)
-        Assert.Equal({"節点番号, 55", "振動数、δZ振幅"}, w.Skip(4).Take(2))
-        Assert.Equal(6 + 16 + 1, w.Length)
-        Dim f As Single()() = w.Skip(6).Take(16).Select(Function(x) Nums(x)).ToArray()
-        Assert.Equal(3 / 0.031, f(3)(0), 2)
-        Assert.Equal(Math.Abs(u.Average()), f(0)(1), 8)
-        Assert.Equal(u.Sum(Function(x) x * x), 31 * (f(0)(1) ^ 2 + f.Skip(1).Sum(Function(x) CDbl(x(1)) ^ 2 / 2)), 12)
+        Assert.Equal({"節点番号, 55", "変位の方向,δZ"}, w.Skip(4).Take(2))
+        Assert.Equal(7 + 16 + 1, w.Length)
+        Dim peak As Single() = w.Skip(7).Take(16).Select(Function(x) Nums(x)).OrderBy(Function(x) x(1)).Last()
+        Assert.Equal(5 / 0.031, peak(0), 2)
+        Assert.Equal(0.001, peak(1), 6)
     End Sub
 End Class
