@@ -74,6 +74,7 @@ Public Class FEM3VRCal3
         BandWidth(mb) 'バンド幅の計算
         Mband = mb
         If KindSLoad > 0 Then InitialSet1S() '静荷重ベクトルの計算
+        If IsDisposed Then Exit Sub '座標位置荷重のエラーで閉じたなら
         ReDim Krowpos(Neff + 1)
         ReDim Dd(Neff)
         InitialSet2S() '解析要素節点の接続チェック、スタックインデックス考慮後のマトリックス数の計算
@@ -207,11 +208,11 @@ Public Class FEM3VRCal3
                     Next i2d
                     LoadVibNew(kh, nu) '振動外力を更新する
                 End If
-                If istep = 0 AndAlso KindLvib = 0 Then AccelInit() '衝撃荷重なら、初期値を求める
                 ' kh values: 0 interpolating, 1 table exhausted with the last row used once, −1
                 ' release on the next call, −2 free vibration. At −2, LoadVibSet is no longer
                 ' called.
                 If -2 < kh Then LoadVibSet(kh, KindLvib, istep, NstepF) '振動点変数をセット
+                If istep = 0 AndAlso KindLvib = 0 Then AccelInit() '衝撃荷重なら、初期値を求める
                 ' Step 0 keeps the initial state; integration starts at istep 1.
                 If 0 < istep Then AccelCalc() : DispCalc() '新しい値を求める
 
@@ -831,7 +832,7 @@ Public Class FEM3VRCal3
             TfD(i1) = TfD(i1) * tkei(i1)
         Next i1
 
-        Graph.Dispose()
+        Graph.Dispose() : fontBP.Dispose() : brushBk.Dispose()
 
     End Sub
 
@@ -1575,7 +1576,7 @@ Public Class FEM3VRCal3
             End
         End If
         For i1 = 1 To nx : TfD(i1) = TfD(i1) * tkei(i1) : Next i1 '条件を元に戻す
-        Graph.Dispose()
+        Graph.Dispose() : fontBP.Dispose() : brushBk.Dispose()
 
     End Sub
 
@@ -2249,6 +2250,7 @@ Public Class FEM3VRCal3
     Private Sub ReqTime(ByVal crate As Single, ByVal rmesh As Single, ByVal b1 As Single)
 
         Dim Graph As Graphics = PictureBox2.CreateGraphics
+        Dim fontBP As New Font("ＭＳ ゴシック", 9)
         Dim c, Rush As String
 
         ' A negative duration gets one day added, matching TimeLap.
@@ -2258,8 +2260,8 @@ Public Class FEM3VRCal3
         Call TimConv(Rush, t1) : c = "残り " + Rush
 
         Graph.Clear(Color.White)
-        Graph.DrawString(c, New Font("ＭＳ ゴシック", 9), Brushes.Black, 1, 1)
-        Graph.Dispose()
+        Graph.DrawString(c, fontBP, Brushes.Black, 1, 1)
+        Graph.Dispose() : fontBP.Dispose()
 
     End Sub
 

@@ -1660,6 +1660,7 @@ Public Class FEM3VRCal4
         '            b1         今の時間メッシュの計算終了のためかかった秒数
         '＜出力＞    残り時間
         Dim gP As System.Drawing.Graphics
+        Dim fnt As New System.Drawing.Font("ＭＳ ゴシック", 9)
         Dim CS, rtime As String
         Dim TA1 As Single     '残り時間の秒数
 
@@ -1672,8 +1673,8 @@ Public Class FEM3VRCal4
         TimConv(rtime, TA1)
         CS = "残り " & rtime
         gP.Clear(System.Drawing.Color.White)
-        gP.DrawString(CS, New Font("ＭＳ ゴシック", 9), System.Drawing.Brushes.Black, 1, 1)
-        gP.Dispose()
+        gP.DrawString(CS, fnt, System.Drawing.Brushes.Black, 1, 1)
+        gP.Dispose() : fnt.Dispose()
     End Sub
 
     Private Sub ResFile1U(ByVal mb As Integer)
@@ -2136,7 +2137,7 @@ Public Class FEM3VRCal4
                 IC = 0
             End If
         Next K
-        gP.Dispose()
+        gP.Dispose() : fnt.Dispose() : bsh.Dispose()
     End Sub
 
     ''' <summary>
@@ -2212,7 +2213,7 @@ Public Class FEM3VRCal4
             Next K
             TfD(JA) = TfD(JA) - TKS
         Next JA
-        gP.Dispose()
+        gP.Dispose() : fnt.Dispose() : bsh.Dispose()
     End Sub
 
     Private Sub SpringSet()
@@ -2626,6 +2627,7 @@ Public Class FEM3VRCal4
         If KindSLoad > 0 Then
             Call InitialLoad()
         End If
+        If IsDisposed Then Exit Sub '座標位置荷重のエラーで閉じたなら
         CS = "解析要素計算  "
         Call TimCal(1, T1)
         CS = CS & T1
@@ -2755,13 +2757,12 @@ Public Class FEM3VRCal4
                     Next IX
                     Call LoadVibNew(Kh, KK)  '新しい時刻の振動荷重を設定
                 End If
-                ' Step 0 only sets the initial state, and AccelCalc starts at step 1.
-                If K = 0 And KindLvib = 0 Then Call AccelInit() '初期加速度
-
                 '振動荷重
                 If Kh > -2 Then
                     Call LoadVibSet(Kh, KindLvib, K, NstepF)
                 End If
+                ' Step 0 only sets the initial state, from the load just set, and AccelCalc starts at step 1.
+                If K = 0 And KindLvib = 0 Then Call AccelInit() '初期加速度
                 If K > 0 Then
                     '新加速度、変位、速度の計算
                     Call AccelCalc(MBAND1)  'スカイライン法による加速度の計算

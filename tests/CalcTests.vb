@@ -132,7 +132,8 @@ Public Class CalcTests
 
     ''' <summary>
     ''' 自由振動の周期：1×1×1 の要素（質量 m = 1）を X、Y 拘束し、節点1の Z ばね k = 4π² m（周期1秒）で支える。
-    ''' 一定の力 -k を加え続けると、変位は 0 と -2 の間を振動し、最大 -2 は半周期の 0.5 秒（刻み 0.01 秒）
+    ''' 一定の力 -k を加え続けると、変位は 0 と -2 の間を振動し、最大 -2 は半周期の 0.5 秒（刻み 0.01 秒）。
+    ''' 力は時間0から働き、初期加速度 -k/m から、最初の刻みの後の変位（節点1から遠い角の節点7）は -k・dt²/2
     ''' </summary>
     <Theory>
     <InlineData(0)>
@@ -149,7 +150,8 @@ Public Class CalcTests
         d.VibData(0) = $"0, {-k}" : d.VibData(1) = $"1, {-k}"
         Dim rep() As String = RunMain(d.Write("period"), solver)
         Assert.Equal(-2, MaxValue(rep, "δZ", t), 2)
-        Assert.InRange(t, 0.495, 0.515)    '力はステップ1から働くので半刻み遅れる
+        Assert.Equal(-k * 0.01 ^ 2 / 2, FirstDisp(rep.Skip(Array.IndexOf(rep, "＜変位データ＞") + 1).ToArray(), 7)(2), 4)
+        Assert.Equal(0.5, t, 3)
     End Sub
 
     ''' <summary>
@@ -237,7 +239,8 @@ Public Class CalcTests
     End Sub
 
     ''' <summary>
-    ''' 要素でつながらない節点間（梁の節点9と56）のダンパーも、ICCG とスカイライン法で同じ応答になる（CG はこの系を Neff 回の反復で解き切れない）
+    ''' 要素でつながらない節点間（梁の節点9と56）のダンパーと、基部の固定に加えた先端面の強制変位（節点8個）のある梁も、
+    ''' ICCG とスカイライン法で同じ応答になる（CG はこの系を Neff 回の反復で解き切れない）
     ''' </summary>
     <Fact>
     Public Sub DamperAcrossElementsGivesSameResponseInBothForms()
@@ -245,6 +248,7 @@ Public Class CalcTests
         File.Copy(Path.Combine(Examples, "beam-struct.dat"), Path.Combine(WorkDir, "beam-struct.dat"), True)
         Dim d As New InputData With {.KindVEqua = 1, .KindDamp = 1, .Struct = "beam-struct.dat", .Mat = "2.05E+11, 0.3, 77000", .Times = "0.006,0.0005,10,2"}
         d.BoundS.Add("1, 5, 1, 1, 1, 0, 0, 0")
+        d.BoundS.Add("4, 6, 1, 0, 0, 0.001, 0, 0")
         d.Damp.Add("9, 56, 0, 0, 0, 2000")
         d.VibPoint(0) = "55, 0, 0, 1"
         d.VibData.Clear()
@@ -254,7 +258,7 @@ Public Class CalcTests
         Assert.Equal(z3, z4, 9)
     End Sub
 
-    ''' <summary>構造の外にある座標位置荷重はメッセージで知らせ、End に至らない</summary>
+    ''' <summary>構造の外にある座標位置荷重はメッセージで知らせて計算をやめ、閉じたフォームで例外を起こさず、End に至らない</summary>
     <Theory>
     <InlineData(0)>
     <InlineData(2)>
@@ -264,7 +268,7 @@ Public Class CalcTests
         d.ForceA.Add("5, 0.5, 0.5, 0, 0, -1")
         d.VibPoint(0) = "7, 0, 0, 1"
         RunMain(d.Write("outside"), solver, 0)
-        Assert.Equal("データエラー|座標位置荷重の座標が構造外にあります！", Dialogs(0))
+        Assert.Equal({"データエラー|座標位置荷重の座標が構造外にあります！"}, Dialogs)
     End Sub
 
     ''' <summary>
