@@ -26,15 +26,16 @@ Public Module FEM3VR3DView
         Next ne
     End Sub
 
-    ''' <summary>節点 1～n の座標に TransMat を掛ける（その場で置換え）</summary>
-    Public Sub ModelTrans(ByVal n As Integer, ByVal x() As Single, ByVal y() As Single, ByVal z() As Single)
+    ''' <summary>節点 1～n の座標に TransMat（tm があれば tm）を掛ける（その場で置換え）</summary>
+    Public Sub ModelTrans(ByVal n As Integer, ByVal x() As Single, ByVal y() As Single, ByVal z() As Single, Optional ByVal tm(,) As Single = Nothing)
         Dim ip As Integer
         Dim xa, ya, za As Single
+        If tm Is Nothing Then tm = TransMat
         For ip = 1 To n
             xa = x(ip) : ya = y(ip) : za = z(ip)
-            x(ip) = TransMat(1, 1) * xa + TransMat(1, 2) * ya + TransMat(1, 3) * za + TransMat(1, 4)
-            y(ip) = TransMat(2, 1) * xa + TransMat(2, 2) * ya + TransMat(2, 3) * za + TransMat(2, 4)
-            z(ip) = TransMat(3, 1) * xa + TransMat(3, 2) * ya + TransMat(3, 3) * za + TransMat(3, 4)
+            x(ip) = tm(1, 1) * xa + tm(1, 2) * ya + tm(1, 3) * za + tm(1, 4)
+            y(ip) = tm(2, 1) * xa + tm(2, 2) * ya + tm(2, 3) * za + tm(2, 4)
+            z(ip) = tm(3, 1) * xa + tm(3, 2) * ya + tm(3, 3) * za + tm(3, 4)
         Next ip
     End Sub
 

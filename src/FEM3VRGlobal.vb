@@ -324,7 +324,7 @@ Public Module FEM3VRGlobal
                             End If
                             Do
                                 str1 = sr.ReadLine()
-                            Loop Until str1 = "＜変位データ＞"
+                            Loop Until str1 = "＜変位データ＞" Or str1 Is Nothing
                             sr.ReadLine()
                             For i = 1 To Npoint
                                 a = sr.ReadLine().Split(",")

@@ -54,7 +54,7 @@ Public Class FEM3VRPos7
         strsp(13) = "σmises"
         smsg = strsp(0)
         For i = 1 To 13
-            smsg = smsg & "、" & strsp(i)
+            smsg = smsg & "," & strsp(i)
         Next i
         smsgW.WriteLine(smsg)
 
@@ -62,132 +62,137 @@ Public Class FEM3VRPos7
         '解析結果ファイルを読み込む
         Dim smsgR As System.IO.StreamReader
         smsgR = New System.IO.StreamReader(Fy)
+        Try
+            Button1.Enabled = False : Button2.Enabled = False  '作成中の再度の設定・中止を止める
+            icount = 0
+            icount_now = 0
+            Do
 
-        icount = 0
-        icount_now = 0
-        Do
-
-            Dim iMesh, iMesh_end As Integer
-            Dim fTime, fAngN As Single
+                Dim iMesh, iMesh_end As Integer
+                Dim fTime, fAngN As Single
 
 
-            ' Peek returns -1 at end of file. Reaching the end is the only way this loop stops.
-            If smsgR.Peek = -1 Then
-                icount = 1 'ファイルの終わり
-            Else
-                'ステップ情報の読み込み
+                ' Peek returns -1 at end of file. Reaching the end is the only way this loop stops.
+                If smsgR.Peek = -1 Then
+                    icount = 1 'ファイルの終わり
+                Else
+                    'ステップ情報の読み込み
+                    smsg = smsgR.ReadLine()
+                    sdata = smsg.Split(New [Char]() {","c})
+                    If KAnal = 0 Then
+                        If sdata(0) = "＜時間メッシュ番号、時間＞" Then
+                        Else
+                            ' Any line that is not a step header is skipped here. This also eats
+                            ' whatever lies between the previous stress block and the next header.
+                            Continue Do  '先頭へ戻る
+                        End If
+                        ' Option Strict is off, so the string fields are converted implicitly. A
+                        ' non-numeric field throws instead of giving zero.
+                        iMesh = sdata(1)
+                        fTime = sdata(2)
+                        ' TimeNew and AngleN are shared values. After the loop they keep the last step
+                        ' read.
+                        TimeNew = fTime
+                    Else
+                        If sdata(0) = "＜周期内メッシュ番号、角度、周期内時間＞" Then
+                        Else
+                            Continue Do  '先頭へ戻る
+                        End If
+                        iMesh = sdata(1)
+                        fAngN = sdata(2)
+                        fTime = sdata(3)
+                        AngleN = fAngN
+                        TimeNew = fTime
+                    End If
+                End If
+                If icount = 1 Then Exit Do
+
+                '変位
+                Do
+                    smsg = smsgR.ReadLine()
+                Loop Until (smsg = "＜変位データ＞") Or smsg Is Nothing
+                If smsg Is Nothing Then Exit Do 'ファイルの終わり
+                '1節点目はタイトル
+                smsg = smsgR.ReadLine()
+                '途中をスキップ
+                If NPgraph > 1 Then
+                    ' The title line is already read, so skipping NPgraph - 1 lines leaves the node's
+                    ' own line next. For NPgraph 3, nodes 1 and 2 are skipped.
+                    For i = 1 To NPgraph - 1
+                        smsg = smsgR.ReadLine()
+                    Next i
+                End If
+
                 smsg = smsgR.ReadLine()
                 sdata = smsg.Split(New [Char]() {","c})
-                If KAnal = 0 Then
-                    If sdata(0) = "＜時間メッシュ番号、時間＞" Then
-                    Else
-                        ' Any line that is not a step header is skipped here. This also eats
-                        ' whatever lies between the previous stress block and the next header.
-                        Continue Do  '先頭へ戻る
-                    End If
-                    ' Option Strict is off, so the string fields are converted implicitly. A
-                    ' non-numeric field throws instead of giving zero.
-                    iMesh = sdata(1)
-                    fTime = sdata(2)
-                    ' TimeNew and AngleN are shared values. After the loop they keep the last step
-                    ' read.
-                    TimeNew = fTime
-                Else
-                    If sdata(0) = "＜周期内メッシュ番号、角度、周期内時間＞" Then
-                    Else
-                        Continue Do  '先頭へ戻る
-                    End If
-                    iMesh = sdata(1)
-                    fAngN = sdata(2)
-                    fTime = sdata(3)
-                    AngleN = fAngN
-                    TimeNew = fTime
+                For i = 1 To Ndim
+                    ' Columns 0 and 1 come before the values, so displacements start at column 2. dsp
+                    ' has slots 1 to 3, so Ndim must not exceed 3.
+                    dsp(i) = sdata(i + 1)
+                Next i
+                If NPgraph < Npoint Then
+                    ' Read past the remaining nodes so the reader ends after this block.
+                    For i = NPgraph + 1 To Npoint
+                        smsg = smsgR.ReadLine()
+                    Next i
                 End If
-            End If
-            If icount = 1 Then Exit Do
 
-            '変位
-            Do
+                '応力
+                Do
+                    smsg = smsgR.ReadLine()
+                Loop Until (smsg = "＜応力データ＞") Or smsg Is Nothing
+                If smsg Is Nothing Then Exit Do 'ファイルの終わり
+                'タイトル
                 smsg = smsgR.ReadLine()
-            Loop Until (smsg = "＜変位データ＞")
-            '1節点目はタイトル
-            smsg = smsgR.ReadLine()
-            '途中をスキップ
-            If NPgraph > 1 Then
-                ' The title line is already read, so skipping NPgraph - 1 lines leaves the node's
-                ' own line next. For NPgraph 3, nodes 1 and 2 are skipped.
-                For i = 1 To NPgraph - 1
-                    smsg = smsgR.ReadLine()
-                Next i
-            End If
+                '途中をスキップ
+                If NPgraph > 1 Then
+                    For i = 1 To NPgraph - 1
+                        smsg = smsgR.ReadLine()
+                    Next i
+                End If
 
-            smsg = smsgR.ReadLine()
-            sdata = smsg.Split(New [Char]() {","c})
-            For i = 1 To Ndim
-                ' Columns 0 and 1 come before the values, so displacements start at column 2. dsp
-                ' has slots 1 to 3, so Ndim must not exceed 3.
-                dsp(i) = sdata(i + 1)
-            Next i
-            If NPgraph < Npoint Then
-                ' Read past the remaining nodes so the reader ends after this block.
-                For i = NPgraph + 1 To Npoint
-                    smsg = smsgR.ReadLine()
-                Next i
-            End If
-
-            '応力
-            Do
                 smsg = smsgR.ReadLine()
-            Loop Until (smsg = "＜応力データ＞")
-            'タイトル
-            smsg = smsgR.ReadLine()
-            '途中をスキップ
-            If NPgraph > 1 Then
-                For i = 1 To NPgraph - 1
-                    smsg = smsgR.ReadLine()
+                sdata = smsg.Split(New [Char]() {","c})
+                For i = 1 To 10
+                    ' Ten stress values start at column 2, in the header order σx through σmises.
+                    stress(i) = sdata(i + 1)
                 Next i
-            End If
+                If NPgraph < Npoint Then
+                    For i = NPgraph + 1 To Npoint
+                        smsg = smsgR.ReadLine()
+                    Next i
+                End If
 
-            smsg = smsgR.ReadLine()
-            sdata = smsg.Split(New [Char]() {","c})
-            For i = 1 To 10
-                ' Ten stress values start at column 2, in the header order σx through σmises.
-                stress(i) = sdata(i + 1)
-            Next i
-            If NPgraph < Npoint Then
-                For i = NPgraph + 1 To Npoint
-                    smsg = smsgR.ReadLine()
+                'ファイルに書き込み
+                If KAnal = 0 Then
+                    ' Str puts a leading space before non-negative numbers, so data fields start with
+                    ' a space.
+                    smsg = Str(TimeNew)  '時間
+                Else
+                    smsg = Str(AngleN)  '角度
+                End If
+                For i = 1 To 3
+                    smsg = smsg & ",  " & Str(dsp(i))
                 Next i
-            End If
+                For i = 1 To 10
+                    smsg = smsg & ",  " & Str(stress(i))
+                Next i
+                smsgW.WriteLine(smsg)
 
-            'ファイルに書き込み
-            If KAnal = 0 Then
-                ' Str puts a leading space before non-negative numbers, so data fields start with
-                ' a space.
-                smsg = Str(TimeNew)  '時間
-            Else
-                smsg = Str(AngleN)  '角度
-            End If
-            For i = 1 To 3
-                smsg = smsg & ",  " & Str(dsp(i))
-            Next i
-            For i = 1 To 10
-                smsg = smsg & ",  " & Str(stress(i))
-            Next i
-            smsgW.WriteLine(smsg)
-
-            icount_now = icount_now + 1
-            ' For example, 5 of 11 rows gives 45.45, which becomes 45 when assigned to the Integer
-            ' Value.
-            ProgressBar1.Value = 100 * icount_now / icount_end  ' プログレスバーの更新
-            ' Lets the form repaint the bar while this loop runs on the UI thread.
-            Application.DoEvents()
-        Loop
-
-        'ファイルを閉じる
-        smsgR.Close()
-        smsgW.WriteLine("END")
-        smsgW.Close()
+                icount_now = icount_now + 1
+                ' For example, 5 of 11 rows gives 45.45, which becomes 45 when assigned to the Integer
+                ' Value.
+                ProgressBar1.Value = 100 * icount_now / icount_end  ' プログレスバーの更新
+                ' Lets the form repaint the bar while this loop runs on the UI thread.
+                Application.DoEvents()
+            Loop
+            smsgW.WriteLine("END")
+        Finally
+            'ファイルを閉じる
+            smsgR.Close()
+            smsgW.Close()
+            Button1.Enabled = True : Button2.Enabled = True
+        End Try
 
     End Sub
 
@@ -223,10 +228,10 @@ Public Class FEM3VRPos7
                     RadioButton15.Visible = True
                     RadioButton15.Enabled = True
             End Select
-            ' With Kversion 1, any stored choice above 9 is reset to δX (1).
+            ' With Kversion 1, a stored σmises choice (13), whose button is hidden, is reset to δX (1).
             If KvalueG = 0 Then
                 KvalueG = 1
-            ElseIf Kversion = 1 And KvalueG > 9 Then
+            ElseIf Kversion = 1 And KvalueG > 12 Then
                 KvalueG = 1
             End If
             Select Case KvalueG

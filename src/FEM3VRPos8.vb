@@ -95,106 +95,112 @@ Public Class FEM3VRPos8
 
         Dim Fs17 As New StreamReader(Fy)
         Dim CsvData As String()
-        iRowXY = 0
-        j1 = 0
-        j = 0
-        Do
-
-            '*****  時間データ・角度データ読み込み
+        Try
+            Button1.Enabled = False : Button2.Enabled = False  '作成中の再度の設定・戻るを止める
+            iRowXY = 0
+            j1 = 0
+            j = 0
             Do
-                ' The end of the file is the normal way out; j1 tells the outer loop to stop.
-                If Fs17.Peek() = -1 Then
-                    j1 = 1
-                    Exit Do
-                End If
-                S1 = Fs17.ReadLine()
-                CsvData = S1.Split(",")
 
                 '*****  時間データ・角度データ読み込み
-                If KAnal = 0 Then
-                    If CsvData(0) = "＜時間メッシュ番号、時間＞" Then
-                        j2 = CInt(CsvData(1))
-                        TimeNew = CSng(CsvData(2))
+                Do
+                    ' The end of the file is the normal way out; j1 tells the outer loop to stop.
+                    If Fs17.Peek() = -1 Then
+                        j1 = 1
                         Exit Do
                     End If
-                Else
-                    If CsvData(0) = "＜周期内メッシュ番号、角度、周期内時間＞" Then
-                        j2 = CInt(CsvData(1))
-                        AngleN = CSng(CsvData(2))
-                        TimeNew = CSng(CsvData(3))
-                        Exit Do
-                    End If
-                End If
-            Loop
-            If j1 = 1 Then Exit Do
-
-            '*****  変位データ、応力データの読み込み
-            If KvalueG < 4 Then       '変位
-                j = 3
-            Else                      '応力
-                j = 10
-            End If
-            Do
-                S1 = Fs17.ReadLine()
-            Loop Until S1 = "＜変位データ＞"
-
-            '*****  変位データ, 応力データの読み込み
-            If KvalueG > 3 Then
-                ' For stress, skip the displacement heading and all Npoint displacement rows
-                ' before looking for the stress heading.
-                S1 = Fs17.ReadLine()
-                For j2 = 1 To Npoint
                     S1 = Fs17.ReadLine()
-                Next j2
+                    CsvData = S1.Split(",")
+
+                    '*****  時間データ・角度データ読み込み
+                    If KAnal = 0 Then
+                        If CsvData(0) = "＜時間メッシュ番号、時間＞" Then
+                            j2 = CInt(CsvData(1))
+                            TimeNew = CSng(CsvData(2))
+                            Exit Do
+                        End If
+                    Else
+                        If CsvData(0) = "＜周期内メッシュ番号、角度、周期内時間＞" Then
+                            j2 = CInt(CsvData(1))
+                            AngleN = CSng(CsvData(2))
+                            TimeNew = CSng(CsvData(3))
+                            Exit Do
+                        End If
+                    End If
+                Loop
+                If j1 = 1 Then Exit Do
+
+                '*****  変位データ、応力データの読み込み
+                If KvalueG < 4 Then       '変位
+                    j = 3
+                Else                      '応力
+                    j = 10
+                End If
                 Do
                     S1 = Fs17.ReadLine()
-                Loop Until S1 = "＜応力データ＞"
-            End If
+                Loop Until S1 = "＜変位データ＞" Or S1 Is Nothing
+                If S1 Is Nothing Then Exit Do 'ファイルの終わり
 
-            '*****  変位・応力応答計算データの読み込み
-            S1 = Fs17.ReadLine()
-            For i = 1 To Npoint
+                '*****  変位データ, 応力データの読み込み
+                If KvalueG > 3 Then
+                    ' For stress, skip the displacement heading and all Npoint displacement rows
+                    ' before looking for the stress heading.
+                    S1 = Fs17.ReadLine()
+                    For j2 = 1 To Npoint
+                        S1 = Fs17.ReadLine()
+                    Next j2
+                    Do
+                        S1 = Fs17.ReadLine()
+                    Loop Until S1 = "＜応力データ＞" Or S1 Is Nothing
+                    If S1 Is Nothing Then Exit Do 'ファイルの終わり
+                End If
+
+                '*****  変位・応力応答計算データの読み込み
                 S1 = Fs17.ReadLine()
-                CsvData = S1.Split(",")
-                For j2 = 1 To j
-                    ' Columns 2 to j+1 hold the j values for the node (3 displacements or 10
-                    ' stresses), so ArrayX(10) must fit 1 to 10.
-                    ArrayX(j2) = CSng(CsvData(j2 + 1))
-                Next j2
-                ' ID is the position of the chosen variable inside its own set; δX and σx both use
-                ' 1, and j picks the set.
-                ArrayX2(i) = ArrayX(ID)
-            Next i
+                For i = 1 To Npoint
+                    S1 = Fs17.ReadLine()
+                    CsvData = S1.Split(",")
+                    For j2 = 1 To j
+                        ' Columns 2 to j+1 hold the j values for the node (3 displacements or 10
+                        ' stresses), so ArrayX(10) must fit 1 to 10.
+                        ArrayX(j2) = CSng(CsvData(j2 + 1))
+                    Next j2
+                    ' ID is the position of the chosen variable inside its own set; δX and σx both use
+                    ' 1, and j picks the set.
+                    ArrayX2(i) = ArrayX(ID)
+                Next i
 
-            '*****  対象節点の応答値
-            If KAnal = 0 Then
-                S1 = Str(TimeNew)
-            Else
-                S1 = Str(AngleN)
-            End If
-            For j = 1 To NPgraph
-                ' Node numbers were range-checked in Button1_Click, so each index lies within 1 to
-                ' Npoint.
-                ArrayY(j) = ArrayX2(KPgraph(j))
-                S1 = S1 + ",  " + Str(ArrayY(j))
-            Next j
+                '*****  対象節点の応答値
+                If KAnal = 0 Then
+                    S1 = Str(TimeNew)
+                Else
+                    S1 = Str(AngleN)
+                End If
+                For j = 1 To NPgraph
+                    ' Node numbers were range-checked in Button1_Click, so each index lies within 1 to
+                    ' Npoint.
+                    ArrayY(j) = ArrayX2(KPgraph(j))
+                    S1 = S1 + ",  " + Str(ArrayY(j))
+                Next j
 
-            Fs23.WriteLine(S1)
-            iRowXY = iRowXY + 1
+                Fs23.WriteLine(S1)
+                iRowXY = iRowXY + 1
 
-            '*****  プログレスバー
-            ProgressBar1.Value = 100 * iRowXY / NXmax
-            ' Lets the progress bar repaint during the long read.
-            Application.DoEvents()
+                '*****  プログレスバー
+                ProgressBar1.Value = 100 * iRowXY / NXmax
+                ' Lets the progress bar repaint during the long read.
+                Application.DoEvents()
 
-        Loop
+            Loop
 
-        Fs17.Close()
-
-        '*****  全ての計算終了
-        Fs23.WriteLine("END")
-        ' Closing flushes the buffered rows to the file.
-        Fs23.Close()
+            '*****  全ての計算終了
+            Fs23.WriteLine("END")
+        Finally
+            Fs17.Close()
+            ' Closing flushes the buffered rows to the file.
+            Fs23.Close()
+            Button1.Enabled = True : Button2.Enabled = True
+        End Try
 
     End Sub
 

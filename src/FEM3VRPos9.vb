@@ -60,11 +60,11 @@ Public Class FEM3VRPos9
             If kt = 0 Or kcal = knum Then
                 '計算データ
                 If KAnal = 0 Then
-                    ' Each search continues from the current position, so the file must hold
-                    ' frames in ascending order.
+                    ' Each search continues from the current position to the header of step kcal,
+                    ' so the file must hold frames in ascending order.
                     Do
                         sx = sr.ReadLine.Split(",")
-                    Loop Until sx(0) = "＜時間メッシュ番号、時間＞"
+                    Loop Until sx(0) = "＜時間メッシュ番号、時間＞" AndAlso CInt(sx(1)) = kcal
                     ix = CInt(sx(1))
                     TimeNew = sx(2)
                 Else
@@ -94,8 +94,8 @@ Public Class FEM3VRPos9
                     Ymodel2(np) = Ydata(np) - CenterPos(2) + DispRatio * Tdisp(np, 2)
                     Zmodel2(np) = Zdata(np) - CenterPos(3) + DispRatio * Tdisp(np, 3)
                 Next np
-                '座標変換
-                ModelTrans(Npoint, Xmodel2, Ymodel2, Zmodel2)
+                '座標変換（アニメーションと同じ累積の変換）
+                ModelTrans(Npoint, Xmodel2, Ymodel2, Zmodel2, TransMatA)
                 CoordiChange2(Rlenmodel)
                 '透視計算
                 PerspecCalc(KE1, KE2, RlenScreen, Xview2, Yview2, Zview2, _
@@ -206,69 +206,73 @@ Public Class FEM3VRPos9
         End Select
 
         sr = New System.IO.StreamReader(fxx)
+        Try
 
-        delta = 0
+            delta = 0
 
-        If KAnal = 0 Then
-            knum = Kmax
-        Else
-            knum = NdivCyc
-        End If
-        kt = 0
-        For kcal = 0 To knum
-            If KAnal = 0 Then kt = kcal Mod Nstep
-            If kt = 0 Or kcal = knum Then
-                '計算データ
-                If KAnal = 0 Then
-                    Do
-                        sx = sr.ReadLine.Split(",")
-                    Loop Until sx(0) = "＜時間メッシュ番号、時間＞"
-                    ix = CInt(sx(1))
-                    TimeNew = sx(2)
-                Else
-                    Do
-                        sx = sr.ReadLine.Split(",")
-                    Loop Until sx(0) = "＜周期内メッシュ番号、角度、周期内時間＞"
-                    ix = CInt(sx(1))
-                    AngleN = sx(2)
-                    TimeNew = sx(3)
-                End If
-
-                Do
-                Loop Until sr.ReadLine = "＜変位データ＞"
-                sr.ReadLine()     '(1,*)表記skip
-
-                For np = 1 To Npoint
-                    sx = sr.ReadLine.Split(",")
-                    'x軸方向変位
-                    For kp = 1 To 3
-                        Tdisp(np, kp) = CSng(sx(kp + 1))
-                    Next kp
-                Next np
-
-                ' Consumes the acceleration block, one header line, one label line and Npoint data
-                ' lines, so the reader sits after this frame.
-                sr.ReadLine()    '＜加速度データ＞
-                sr.ReadLine()      '(1,*)表記skip
-                For np = 1 To Npoint
-                    sr.ReadLine()
-                Next np
-
-                'ここで表示する要素で最大変位量を求める
-                For ne = KE1 To KE2
-                    If KdrawElem(ne) > 0 Then
-                        For k = 1 To ns
-                            np = NNelem(ne, k)
-                            For kp = 1 To 3
-                                tx = Math.Abs(Tdisp(np, kp))
-                                If tx > delta Then delta = tx
-                            Next kp
-                        Next k
-                    End If
-                Next ne
+            If KAnal = 0 Then
+                knum = Kmax
+            Else
+                knum = NdivCyc
             End If
-        Next kcal
-        sr.Close()
+            kt = 0
+            For kcal = 0 To knum
+                If KAnal = 0 Then kt = kcal Mod Nstep
+                If kt = 0 Or kcal = knum Then
+                    '計算データ
+                    If KAnal = 0 Then
+                        ' The header of step kcal, as Button1_Click plays it.
+                        Do
+                            sx = sr.ReadLine.Split(",")
+                        Loop Until sx(0) = "＜時間メッシュ番号、時間＞" AndAlso CInt(sx(1)) = kcal
+                        ix = CInt(sx(1))
+                        TimeNew = sx(2)
+                    Else
+                        Do
+                            sx = sr.ReadLine.Split(",")
+                        Loop Until sx(0) = "＜周期内メッシュ番号、角度、周期内時間＞"
+                        ix = CInt(sx(1))
+                        AngleN = sx(2)
+                        TimeNew = sx(3)
+                    End If
+
+                    Do
+                    Loop Until sr.ReadLine = "＜変位データ＞" Or sr.EndOfStream
+                    sr.ReadLine()     '(1,*)表記skip
+
+                    For np = 1 To Npoint
+                        sx = sr.ReadLine.Split(",")
+                        'x軸方向変位
+                        For kp = 1 To 3
+                            Tdisp(np, kp) = CSng(sx(kp + 1))
+                        Next kp
+                    Next np
+
+                    ' Consumes the acceleration block, one header line, one label line and Npoint data
+                    ' lines, so the reader sits after this frame.
+                    sr.ReadLine()    '＜加速度データ＞
+                    sr.ReadLine()      '(1,*)表記skip
+                    For np = 1 To Npoint
+                        sr.ReadLine()
+                    Next np
+
+                    'ここで表示する要素で最大変位量を求める
+                    For ne = KE1 To KE2
+                        If KdrawElem(ne) > 0 Then
+                            For k = 1 To ns
+                                np = NNelem(ne, k)
+                                For kp = 1 To 3
+                                    tx = Math.Abs(Tdisp(np, kp))
+                                    If tx > delta Then delta = tx
+                                Next kp
+                            Next k
+                        End If
+                    Next ne
+                End If
+            Next kcal
+        Finally
+            sr.Close()
+        End Try
 
 
     End Sub
@@ -445,6 +449,7 @@ Public Class FEM3VRPos9
             FX = FX + "    角度" + Str(AngleN)
         End If
         gr.DrawString(FX, xf, fb, 10, 10)
+        xf.Dispose() : fb.Dispose()
         Application.DoEvents()
     End Sub
     Private Sub DrawFocusRect2()
@@ -541,6 +546,7 @@ Public Class FEM3VRPos9
         Next nx
         '多角形を描画
         gr.FillPolygon(myBrush, myPoints)
+        myBrush.Dispose()
         '枠の作画
         If kind > 0 Then
             gr.DrawPolygon(myPen, myPoints)
@@ -762,6 +768,7 @@ Public Class FEM3VRPos9
         If InitFlag > 0 Then
             Xput(1) = DistFactor
             Xput(2) = HFactor
+            ix = KdispMat
         End If
         DistFactor = Val(TextBox1.Text)
         HFactor = Val(TextBox2.Text)
@@ -902,7 +909,8 @@ Public Class FEM3VRPos9
                     Loop Until TimeLap(date1, date2) > TimeWait
                 End If
 
-                ' Each frame gets a new bitmap of the current picture box size.
+                ' Each frame gets a new bitmap of the current picture box size, in place of the last.
+                PicImage.Dispose()
                 PicImage = New Bitmap(PictureBox1.Width, PictureBox1.Height)
                 '描画先とするImageオブジェクトを作成する
                 PictureBox1.Image = PicImage
@@ -915,6 +923,7 @@ Public Class FEM3VRPos9
             End If
         Next ksa
         sr.Close()
+        gr.Dispose()
         Button2.Enabled = True
         Button2.Visible = True
         MsgBox("アニメーションが終了しました！", MsgBoxStyle.OkOnly, "動作終了")
@@ -1032,6 +1041,7 @@ Public Class FEM3VRPos9
 
         If Fx = "" Then
             MsgBox("保存ファイルが設定されていません！", MsgBoxStyle.OkOnly, "保存ファイルエラー")
+            gr.Dispose() : Img.Dispose()
             Exit Sub
         End If
 
@@ -1085,7 +1095,7 @@ Public Class FEM3VRPos9
         Button2.Enabled = True
         Button2.Visible = True
         MsgBox("スライドのファイル保存が終了しました！", MsgBoxStyle.OkOnly, "動作終了")
-        gr.Dispose()
+        gr.Dispose() : Img.Dispose()
     End Sub
 
     Private Sub Button8_Click(ByVal sender As System.Object, _
@@ -1502,6 +1512,7 @@ Public Class FEM3VRPos9
         DispRatio = Val(TextBox4.Text)
         KmouseDrag = 0
         InitFlag = 0
+        KparamChange = 1
         KmousePoint = 0
         MsgBox("変位作画の倍率を更新しました。", MsgBoxStyle.OkOnly, "変更実施")
         InitDrawExe()

@@ -32,7 +32,8 @@ Public Class FEM3VRPosF
                     tb = t
                     Do
                         str1 = sr.ReadLine()
-                    Loop Until str1 = "＜変位データ＞"
+                    Loop Until str1 = "＜変位データ＞" Or str1 Is Nothing
+                    If str1 Is Nothing Then Exit Do
                     For i = 1 To np
                         str1 = sr.ReadLine()
                     Next i
@@ -59,13 +60,14 @@ Public Class FEM3VRPosF
         dt = DTime * Nstep
         ProgressBar1.Visible = True
         Using sw As New System.IO.StreamWriter(TextBox2.Text)
+            Button1.Enabled = False : Button2.Enabled = False  '作成中の再度の設定・中止を止める
             sw.WriteLine("＜＜3D振動応答解析結果の周波数分析データ＞＞")
             sw.WriteLine(Title)
             sw.WriteLine("［入力データファイル］," & Fm)
             sw.WriteLine("［解析結果ファイル］," & Fy)
             sw.WriteLine("節点番号," & Str(np))
             sw.WriteLine("変位の方向," & Choose(kd, "δX", "δY", "δZ"))
-            sw.WriteLine("振動数（Hz）、振幅")
+            sw.WriteLine("振動数（Hz）,振幅")
             '振幅：A(k) = (2/n)|Σ u(i)·exp(-2πi·k·i/n)|（k = 0 と n/2 は 1/n）
             For k = 0 To n \ 2
                 re = 0 : im = 0

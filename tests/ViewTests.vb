@@ -184,6 +184,31 @@ Public Class ViewTests
         Assert.NotEqual(File.ReadAllBytes(jpg(0)), File.ReadAllBytes(jpg(7)))
     End Sub
 
+    ''' <summary>
+    ''' 変位の倍率は再生するステップ（出力時間間隔の倍率 4 なら 0,4,…,60）の最大変位から決まる。.rep が 2 ステップごとで、
+    ''' 再生しないステップ 2 の変位が大きくても倍率は 200（最大 |δZ| 2.655E-4 と長さ 1 から 0.1/2.655E-4 ≒ 377 を 1,2,5 に丸め）
+    ''' </summary>
+    <Fact>
+    Public Sub AnimationScaleComesFromThePlayedSteps()
+        Dim r As String() = File.ReadAllLines(fx.Rep("beam-time"))
+        Dim k As Integer = Array.FindIndex(r, Array.FindIndex(r, Function(a) a.StartsWith("＜時間メッシュ番号")) + 1, Function(a) a.StartsWith("＜時間メッシュ番号"))
+        Assert.StartsWith("＜時間メッシュ番号、時間＞, 2,", r(k))
+        k = Array.IndexOf(r, "＜変位データ＞", k) + 2
+        r(k) = String.Join(",", r(k).Split(","c).Take(4)) & ", -.01"
+        File.WriteAllLines(Path.Combine(fx.Dir, "beam-time4.rep"), r)
+        File.WriteAllText(Path.Combine(fx.Dir, "beam-time4.dat"), File.ReadAllText(fx.Dat("beam-time")).Replace("出力時間間隔の倍率,2", "出力時間間隔の倍率,4"))
+        Kscreen = 1
+        Dim main As New FEM3VRMain()
+        main.Show()
+        main.TextBox1.Text = Path.Combine(fx.Dir, "beam-time4.dat")
+        main.Button6.PerformClick()
+        main.Close()
+        Application.OpenForms.OfType(Of FEM3VRPost).Last().Button1.PerformClick()
+        Dim pos9 As FEM3VRPos9 = Application.OpenForms.OfType(Of FEM3VRPos9).Last()
+        Assert.Equal(Str(200.0!), pos9.TextBox4.Text)
+        pos9.Close()
+    End Sub
+
     ''' <summary>結果ファイルが途中で切れていれば、メッセージを出して閉じ、作画に進まない</summary>
     <Fact>
     Public Sub ResultFileEndingEarlyClosesAnimationWithMessage()
