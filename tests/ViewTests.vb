@@ -157,13 +157,7 @@ Public Class ViewTests
     Public Sub AnimationPlaysAndSavesOneJpegPerFrame()
         Kscreen = 1
         Using a As New Answerer With {.FileName = Path.Combine(fx.Dir, "beam-time.jpg")}
-            Dim main As New FEM3VRMain()
-            main.Show()
-            main.TextBox1.Text = fx.Dat("beam-time")
-            main.Button6.PerformClick()
-            main.Close()
-            Application.OpenForms.OfType(Of FEM3VRPost).Last().Button1.PerformClick()
-            Dim pos9 As FEM3VRPos9 = Application.OpenForms.OfType(Of FEM3VRPos9).Last()
+            Dim pos9 As FEM3VRPos9 = OpenAnimation(fx.Dat("beam-time"))
             pos9.TextBox7.Text = "0"
             pos9.Button1.PerformClick()
             Assert.Contains(a.Messages, Function(m) m.StartsWith("動作終了|"))
@@ -198,13 +192,7 @@ Public Class ViewTests
         File.WriteAllLines(Path.Combine(fx.Dir, "beam-time4.rep"), r)
         File.WriteAllText(Path.Combine(fx.Dir, "beam-time4.dat"), File.ReadAllText(fx.Dat("beam-time")).Replace("出力時間間隔の倍率,2", "出力時間間隔の倍率,4"))
         Kscreen = 1
-        Dim main As New FEM3VRMain()
-        main.Show()
-        main.TextBox1.Text = Path.Combine(fx.Dir, "beam-time4.dat")
-        main.Button6.PerformClick()
-        main.Close()
-        Application.OpenForms.OfType(Of FEM3VRPost).Last().Button1.PerformClick()
-        Dim pos9 As FEM3VRPos9 = Application.OpenForms.OfType(Of FEM3VRPos9).Last()
+        Dim pos9 As FEM3VRPos9 = OpenAnimation(Path.Combine(fx.Dir, "beam-time4.dat"))
         Assert.Equal(Str(200.0!), pos9.TextBox4.Text)
         pos9.Close()
     End Sub
@@ -228,6 +216,17 @@ Public Class ViewTests
         Assert.Empty(errs)
         Assert.True(pos9.IsDisposed)
     End Sub
+
+    '主フォームに入力データ dat を入れてアニメーション → FEM3VRPost の設定を押し、開いた FEM3VRPos9 を返す
+    Private Shared Function OpenAnimation(ByVal dat As String) As FEM3VRPos9
+        Dim main As New FEM3VRMain()
+        main.Show()
+        main.TextBox1.Text = dat
+        main.Button6.PerformClick()
+        main.Close()
+        Application.OpenForms.OfType(Of FEM3VRPost).Last().Button1.PerformClick()
+        Return Application.OpenForms.OfType(Of FEM3VRPos9).Last()
+    End Function
 
     '白でない画素の数
     Private Shared Function NonWhite(ByVal img As Image) As Integer
