@@ -4,7 +4,7 @@ Public Class FEM3VRPos7
         '入力された情報により時間応答解析データをグラフデータファイルへ蓄積する。
 
         Dim smsg As String
-        Dim n, i, j, icount, icount_end, icount_now As Integer
+        Dim i, icount, icount_end, icount_now As Integer
 
         Dim strsp(13) As String
         Dim dsp(3) As Single
@@ -68,7 +68,7 @@ Public Class FEM3VRPos7
             icount_now = 0
             Do
 
-                Dim iMesh, iMesh_end As Integer
+                Dim iMesh As Integer
                 Dim fTime, fAngN As Single
 
 

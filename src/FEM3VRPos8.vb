@@ -16,14 +16,13 @@ Public Class FEM3VRPos8
         '*****  Xデータファイルの作成
 
         Dim i, j, j1, j2, ID As Integer
-        Dim S1, S2 As String
+        Dim S1 As String
         ' Index 0 holds the axis label and 1 to NPgraph hold the node labels.
         Dim NXstring() As String = New String(NPgraph) {}
         Dim ArrayX(10) As Single
         Dim ArrayX2(Npoint) As Single
-        Dim Ydata As Single
         Dim ArrayY(NPgraph) As Single
-        Dim iRow, iRowXY As Integer
+        Dim iRowXY As Integer
         Dim NXmax As Integer
 
         ProgressBar1.Visible = True

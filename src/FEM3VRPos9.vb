@@ -35,8 +35,8 @@ Public Class FEM3VRPos9
                       ByRef xamax As Single, ByRef yamin As Single, ByRef yamax As Single)
         Dim sr As System.IO.StreamReader
         Dim sx() As String
-        Dim i, ix, k, knum, kcal, kt, np, kp, kz, ne, ksh As Integer
-        Dim xa, ya, tx, ty, tz, tp As Single
+        Dim ix, knum, kcal, kt, np, kp, kz, ksh As Integer
+        Dim xa, tx, ty, tz As Single
         sr = New System.IO.StreamReader(fxx)
 
         Select Case KindElem
@@ -127,8 +127,8 @@ Public Class FEM3VRPos9
     ''' </summary>
     Private Sub CfileInput1U(ByVal fxx As String, ByRef delta As Single, ByVal sr As System.IO.StreamReader)  '単独ケース
         Dim sx() As String
-        Dim ix, ka, k, np, ne, mp, ns, kp As Integer
-        Dim tx, ty, tz, tp, deltax As Single
+        Dim ix, k, np, ne, ns, kp As Integer
+        Dim deltax As Single
 
         Select Case KindElem
             Case 0
@@ -197,7 +197,7 @@ Public Class FEM3VRPos9
     Private Sub CfileInput2U(ByVal fxx As String, ByRef delta As Single)  '全ケースの事前変位量のチェック
         Dim sr As System.IO.StreamReader
         Dim sx() As String
-        Dim i, ix, k, knum, kcal, kt, np, kp, ne, ksh, ns As Integer
+        Dim ix, k, knum, kcal, kt, np, kp, ne, ns As Integer
         Dim tx As Single
 
         Select Case KindElem
@@ -300,9 +300,9 @@ Public Class FEM3VRPos9
         Yupper = PictureBox1.Height - 40
     End Sub
     Private Sub DrawExecute(ByRef gr As Graphics)
-        Dim Fxx, Title As String
+        Dim Fxx As String
         Dim ie, ne, nx As Integer
-        Dim dpix, dpiy, dp As Single
+        Dim dpix, dpiy As Single
         Dim xa, xb, ya, yb As Single
         Dim dx, dy As Single
         'グラフィックスオブジェクトの解像度を取得する
@@ -413,12 +413,11 @@ Public Class FEM3VRPos9
     ''' applies the accumulated view TransMatA.
     ''' </summary>
     Private Sub DrawExecute2(ByRef gr As Graphics, ByVal deltamax As Single)  '全ケースの事前変位量のチェック
-        Dim i, ix, k, knum, kcal, kt, np, kp, ne, ksh, ia, nx As Integer
-        Dim tx, ty, tz, tp As Single
+        Dim np As Integer
         Dim xf As New Font("ＭＳ ゴシック", 9)
         Dim fb As Brush = New SolidBrush(Color.Black)
-        Dim FX, Tx1() As String
-        Dim Txx, Tzx As Single
+        Dim FX As String
+        Dim Txx As Single
         Dim RotA(2), RotB(2) As Single
 
         TextInputAll()
@@ -610,7 +609,7 @@ Public Class FEM3VRPos9
     ''' </summary>
     Private Sub SurfaceDraw(ByRef gr As Graphics, ByVal k1 As Integer, ByVal k2 As Integer, _
                                     ByVal kind As Integer)
-        Dim i, k, ksf, np, npx, ksh, npall, ie, ks, ne As Integer
+        Dim i, k, np, ksh, npall, ie, ks, ne As Integer
         Dim xa, xb As Single
         Dim ya, yb As Single
 
@@ -670,7 +669,7 @@ Public Class FEM3VRPos9
     End Sub
     Private Sub SurfaceDraw2(ByRef gr As Graphics, ByVal k1 As Integer, ByVal k2 As Integer, _
                                     ByVal kind As Integer)
-        Dim i, k, ksf, np, npx, ksh, npall, ie, ks, ne As Integer
+        Dim i, k, np, ksh, npall, ie, ks, ne As Integer
         Dim xa, xb As Single
         Dim ya, yb As Single
         Dim myPen As New System.Drawing.Pen(System.Drawing.Color.Blue)
@@ -861,8 +860,6 @@ Public Class FEM3VRPos9
                 ByVal e As System.EventArgs) Handles Button1.Click       '開始
 
         Dim gr As Graphics
-        Dim btn1 As Font = New Font("ＭＳ ゴシック", 9)
-        Dim fg As Brush = New SolidBrush(Color.Green)
         gr = PictureBox1.CreateGraphics
         If KAnal = 0 Then
             ' The 0.001 keeps a quotient like 99.9999 from truncating: TimeMax 1 with DTime 0.01
@@ -1022,14 +1019,10 @@ Public Class FEM3VRPos9
             ByVal e As System.EventArgs) Handles Button7.Click  '保存開始
 
         Dim gr As Graphics
-        Dim gr2 As Graphics
-        Dim btn1 As Font = New Font("ＭＳ ゴシック", 9)
-        Dim fg As Brush = New SolidBrush(Color.Green)
 
         Dim delta As Single
         Dim km, ksa, i, k, KK As Integer
 
-        Dim xgr As Graphics
         Dim Img As Bitmap
         Dim sr As System.IO.StreamReader
         Dim Fh, Fb As String
@@ -1231,7 +1224,7 @@ Public Class FEM3VRPos9
 
     Private Sub PictureBox1_MouseUp(ByVal sender As Object, _
         ByVal e As System.Windows.Forms.MouseEventArgs) Handles PictureBox1.MouseUp
-        Dim i, rx, ry, kflag, k1, k2, KE1X, KE2X, Kdisp() As Integer
+        Dim i, rx, ry, kflag, k1, KE1X, KE2X, Kdisp() As Integer
         Dim xc1, xd1, yc1, yd1, dznew, tx, Zangle As Single
         Dim TRT(4, 4) As Single
         Dim gr As Graphics
