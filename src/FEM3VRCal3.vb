@@ -1187,9 +1187,7 @@ Public Class FEM3VRCal3
     Private Function EquaValue(ByVal cbuf() As Single, ByVal xb As Single) As Single
         '3次方程式の関数算定
 
-        Dim rv As Single
-        rv = CSng(xb ^ 3 + cbuf(2) * xb * xb + cbuf(1) * xb + cbuf(0))
-        EquaValue = rv
+        EquaValue = CSng(xb ^ 3 + cbuf(2) * xb * xb + cbuf(1) * xb + cbuf(0))
     End Function
 
     ''' <summary>
@@ -2703,7 +2701,7 @@ Public Class FEM3VRCal3
 
         Dim nu2, kc, kz, kz2, kkn, inumb, jd, j3, adress, kd As Integer
         Dim knod3, idw, kudz, kk, ku As Integer
-        Dim e, rnu, zit As Single
+        Dim e, rnu As Single
 
         If KindElem = 0 Then idw = 27 : knod3 = 20 : TrSet(Tr)
         kkn = 1 : kz2 = 0
@@ -2735,8 +2733,7 @@ Public Class FEM3VRCal3
                 For kudz = 1 To Nstress
                     Spoint(kc, kudz) = 0.0
                     For kk = 1 To idw
-                        zit = Tr(kc, kk)
-                        Spoint(kc, kudz) += zit * Sgaus(kk, kudz)
+                        Spoint(kc, kudz) += Tr(kc, kk) * Sgaus(kk, kudz)
                     Next kk
                 Next kudz
             Next kc

@@ -600,10 +600,7 @@ Public Class FEM3VRCal4
     ''' </summary>
     Private Function EquaValue(ByVal cbuf() As Single, ByVal xb As Single) As Single
         '＜機能＞    ３次関数の値
-        Dim YANSWER As Single
-
-        YANSWER = xb ^ 3 + cbuf(2) * xb * xb + cbuf(1) * xb + cbuf(0)
-        EquaValue = YANSWER
+        EquaValue = xb ^ 3 + cbuf(2) * xb * xb + cbuf(1) * xb + cbuf(0)
     End Function
 
     ''' <summary>
@@ -2516,7 +2513,7 @@ Public Class FEM3VRCal4
     Private Function TimeLap(ByVal date1 As Date, ByVal date2 As Date) As Single
         '<機能>     1回のサイクルの実行時間の計測
         '<入力>     DATE1，DATE2: Date型。1回のサイクルの開始時と終了時
-        Dim Tc1, Tc2, Tlap As Single
+        Dim Tc1, Tc2 As Single
         Tc1 = 0.0#
         ' This parses as (date1.Date = date2.Date) = False, so a full day is added only when the
         ' dates differ. Laps longer than one day are not covered.
@@ -2525,8 +2522,7 @@ Public Class FEM3VRCal4
         Tc2 = Tc2 + 0.001 * date1.Millisecond       'Tc2:開始時の秒単位の時刻
         Tc1 = Tc1 + 3600 * date2.Hour + 60 * date2.Minute + date2.Second  'Tc1:終了時の秒数
         Tc1 = Tc1 + 0.001 * date2.Millisecond
-        Tlap = Tc1 - Tc2
-        TimeLap = Tlap
+        TimeLap = Tc1 - Tc2
     End Function
 
 

@@ -438,7 +438,7 @@ Public Module FEM3VRGlobal
     ''' <summary>時間の端数処理の設定：時間刻み dt を正確に表す最少の小数桁数 nb（0～7、なければ kind 0）</summary>
     Public Sub RoundPrep2(ByRef kind As Integer, ByRef nb As Integer, ByVal dt As Single)
         For nb = 0 To 7
-            If Math.Abs(Math.Round(CDbl(dt), nb) - dt) <= Math.Abs(dt) * 0.000001 Then
+            If Math.Abs(Math.Round(dt, nb) - dt) <= Math.Abs(dt) * 0.000001 Then
                 kind = 1
                 Exit Sub
             End If
@@ -450,7 +450,7 @@ Public Module FEM3VRGlobal
     Public Sub RoundTreat(ByVal kind As Integer, ByVal nb As Integer, ByRef v As Single)
         Select Case kind
             Case 1
-                v = CSng(Math.Round(CDbl(v), nb, MidpointRounding.AwayFromZero))
+                v = CSng(Math.Round(v, nb, MidpointRounding.AwayFromZero))
             Case 2
                 v = CSng(Math.Round(v / 10.0 ^ nb, MidpointRounding.AwayFromZero) * 10.0 ^ nb)
         End Select

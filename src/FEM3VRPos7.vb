@@ -277,8 +277,6 @@ Public Class FEM3VRPos7
     End Sub
 
     Private Sub Button1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button1.Click
-        Dim value As Integer
-
         '「設定」をクリックした時
         'グラフの種類
         If RadioButton1.Checked = True Then
@@ -295,7 +293,7 @@ Public Class FEM3VRPos7
             '１節点多変量グラフの範囲
 
             If NPgraph < 1 Or NPgraph > Npoint Then
-                value = MsgBox("節点番号が間違っています！", MsgBoxStyle.OkOnly, "入力エラー")
+                MsgBox("節点番号が間違っています！", MsgBoxStyle.OkOnly, "入力エラー")
                 Exit Sub
             End If
 
@@ -319,7 +317,7 @@ Public Class FEM3VRPos7
             'グラフデータファイルの作成
             GDataMakeU()
             '完了メッセージ
-            value = MsgBox("グラフデータをファイル出力しました。", MsgBoxStyle.OkOnly, "計算終了")
+            MsgBox("グラフデータをファイル出力しました。", MsgBoxStyle.OkOnly, "計算終了")
         Else
             '多節点１変数グラフの場合
 

@@ -417,7 +417,6 @@ Public Class FEM3VRPos9
         Dim xf As New Font("ＭＳ ゴシック", 9)
         Dim fb As Brush = New SolidBrush(Color.Black)
         Dim FX As String
-        Dim Txx As Single
         Dim RotA(2), RotB(2) As Single
 
         TextInputAll()
@@ -432,9 +431,8 @@ Public Class FEM3VRPos9
         '座標変換
         ModelTransA(Npoint)
         CoordiChange(Rlenmodel)
-        Txx = 0.8 * Rlenmax
         '透視計算
-        PerspecCalc(KE1, KE2, Txx, Xview, _
+        PerspecCalc(KE1, KE2, 0.8 * Rlenmax, Xview, _
                  Yview, Zview, Xscreen, Yscreen)
         '表面の作画
         SurfaceDraw2(gr, KE1, KE2, 1)
@@ -807,7 +805,6 @@ Public Class FEM3VRPos9
     ''' is handled. Example: 23:59:59.500 to 00:00:00.200 gives 0.7.
     ''' </summary>
     Private Function TimeLap(ByVal date1 As DateTime, ByVal date2 As DateTime) As Single
-        Dim t As Single
         Dim xa1, xa2 As Single
 
         xa2 = 0.0
@@ -820,8 +817,7 @@ Public Class FEM3VRPos9
         xa1 = xa1 + 0.001 * date1.Millisecond
         xa2 = xa2 + 3600 * date2.Hour + 60 * date2.Minute + date2.Second
         xa2 = xa2 + 0.001 * date2.Millisecond
-        t = xa2 - xa1
-        TimeLap = t
+        TimeLap = xa2 - xa1
     End Function
     Private Sub TmatAcalc(ByVal kind As Integer)
         Dim i, j, k As Integer
@@ -1224,7 +1220,7 @@ Public Class FEM3VRPos9
 
     Private Sub PictureBox1_MouseUp(ByVal sender As Object, _
         ByVal e As System.Windows.Forms.MouseEventArgs) Handles PictureBox1.MouseUp
-        Dim i, rx, ry, kflag, k1, KE1X, KE2X, Kdisp() As Integer
+        Dim i, rx, ry, k1, KE1X, KE2X, Kdisp() As Integer
         Dim xc1, xd1, yc1, yd1, dznew, tx, Zangle As Single
         Dim TRT(4, 4) As Single
         Dim gr As Graphics
@@ -1328,8 +1324,7 @@ Public Class FEM3VRPos9
 
                 If e.Button = MouseButtons.Left Then
                     '押された左マウスボタン、左マウス　選択領域を拡大
-                    kflag = MsgBox("選択領域を拡大しますか？", MsgBoxStyle.YesNo, "画像の拡大")
-                    If kflag = MsgBoxResult.Yes Then
+                    If MsgBox("選択領域を拡大しますか？", MsgBoxStyle.YesNo, "画像の拡大") = MsgBoxResult.Yes Then
                         Xmouse(1) = xc1
                         Ymouse(1) = yc1
                         Xmouse(2) = xd1

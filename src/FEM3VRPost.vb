@@ -46,7 +46,7 @@ Loop1:
 
     Private Sub ResDataTreat()
         Dim kind(3), nx(3), j1, i As Integer
-        Dim Vm(3), Vx, Vy, eps, val As Single
+        Dim Vm(3), Vx, Vy, eps As Single
         Dim str1, str2, fileout As String
         eps = 0.000001
         str1 = ""
@@ -121,8 +121,7 @@ Loop2:
         For i = 1 To 3
             ' RoundPrep gets a millionth of each group's largest absolute maximum; e.g. 2.5 gives
             ' 2.5E-6.
-            val = Vm(i) * eps
-            RoundPrep(kind(i), nx(i), val)
+            RoundPrep(kind(i), nx(i), Vm(i) * eps)
         Next i
 
 
