@@ -1252,7 +1252,7 @@ Public Class FEM3VRCal3
         Dim j1, j21, i, k, k3, Kwrk, K1, K2, Kseg, jh As Integer
         Dim nd, j41, i4, Ieff, knode As Integer
         Dim RRdata3, RRdata2 As Integer
-        Dim rx, ry, FT2, RL2, FL2, G, FLVIB, wgt, ak, ktk As Double
+        Dim rx, ry, FT2, RL2, FL2, G, Dj, wgt, ak, ktk As Double
         Dim xet, yet, zet As Double
         Dim syg, dsum1, dsum2 As Double
 
@@ -1284,8 +1284,8 @@ Public Class FEM3VRCal3
                         For k = 1 To Ngaus
                             j41 += 1 : zet = PosGaus(k)
                             Call ShapeFunc(1, xet, yet, zet)
-                            Call JacobElem(nd, Ieff, j41, FLVIB)
-                            wgt = FLVIB * WeightG(j21) * WeightG(i) * WeightG(k)
+                            Call JacobElem(nd, Ieff, j41, Dj)
+                            wgt = Dj * WeightG(j21) * WeightG(i) * WeightG(k)
                             rx = syg * wgt
                             If 0 < KindGrav Then '重力荷重なら
                                 dsum2 += rx

@@ -795,7 +795,7 @@ Public Class FEM3VRCal4
         '           Kcomp(),Ndim,NNelem(,),Shape,Xdata(),Ydata()
         '＜出力＞    TfD()
         Dim I, J, K, ie, [IF], N, KF, NP, NN, NS, L, KP, KC As Integer
-        Dim N11, N12, L1, ICERR As Integer
+        Dim N11, N12, L1, N13 As Integer
         Dim f0, f01, xm, ym, zm, TT As Double
         Dim Jface(8) As Integer
         Dim Rsurf(3), TX(3), TY(3), TZ(3), P(3) As Single
@@ -850,15 +850,15 @@ Public Class FEM3VRCal4
                     Case 1
                         N11 = 1
                         N12 = 2
-                        ICERR = 3
+                        N13 = 3
                     Case 2
                         N11 = 1
                         N12 = 3
-                        ICERR = 2
+                        N13 = 2
                     Case 3
                         N11 = 2
                         N12 = 3
-                        ICERR = 1
+                        N13 = 1
                 End Select
                 J = 0
                 For K = 1 To Ngaus
@@ -870,7 +870,7 @@ Public Class FEM3VRCal4
                         Call JacobElem2(ie, J, f01, Jface)
                         f0 = 0.0#
                         For L = 1 To 3
-                            TT = RinvJ(L, ICERR)
+                            TT = RinvJ(L, N13)
                             f0 = f0 + TT * TT
                         Next L
                         f0 = Math.Sqrt(f0) * WeightG(K) * WeightG(NS)
@@ -2570,7 +2570,7 @@ Public Class FEM3VRCal4
         Dim I, J, K, KB, KC, KD, KS, KV, JC, N, NA2, Kh, KK, res1, IX, IY, ik, KConv As Integer
         Dim MBAND1, mb1 As Integer
         Dim EY, rnu As Single
-        Dim CPU3, TD, TD1, TDel, Tlap, Prev, TK1 As Single
+        Dim FreeMem, TD, TD1, TDel, Tlap, Prev, TK1 As Single
         Dim TS, TE As Date
         Dim CS, T1 As String
         Dim ix1() As Single
@@ -2907,8 +2907,8 @@ Public Class FEM3VRCal4
         End If
         ProgressBar1.Value = 100    'プログレスバーの最大値にする
         Call TimCal(1, T1)
-        CPU3 = Int(FreeMemoryGet() / 1000.0#)
-        CS = "END   " & T1 & "   " & Str(CPU3) & "MB free"
+        FreeMem = Int(FreeMemoryGet() / 1000.0#)
+        CS = "END   " & T1 & "   " & Str(FreeMem) & "MB free"
         SwK.WriteLine(CS)        '書込む
         SwK.Close()
         Label3.Text = CS

@@ -365,7 +365,7 @@ Public Module FEM3VRGlobal
     End Sub
 
     ''' <summary>設定ファイル（利用者のフォルダ）の名前</summary>
-    Private Function SetFileName(ByVal name As String) As String
+    Private Function SettingFilePath(ByVal name As String) As String
         Dim dir As String = System.IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData), "FEM3VibRes")
         System.IO.Directory.CreateDirectory(dir)
         Return System.IO.Path.Combine(dir, name)
@@ -373,14 +373,14 @@ Public Module FEM3VRGlobal
 
     ''' <summary>入力データファイルと計算結果ファイルの名前を次回のために保存</summary>
     Public Sub TmpFileOut()
-        System.IO.File.WriteAllLines(SetFileName("FEM3VRTmp.txt"), {Fm, Fy})
+        System.IO.File.WriteAllLines(SettingFilePath("FEM3VRTmp.txt"), {Fm, Fy})
     End Sub
 
     ''' <summary>前回の入力データファイルと計算結果ファイルの名前を読む（なければ何もしない）</summary>
     Public Sub TmpFileIn()
         Dim a() As String
         Try
-            a = System.IO.File.ReadAllLines(SetFileName("FEM3VRTmp.txt"))
+            a = System.IO.File.ReadAllLines(SettingFilePath("FEM3VRTmp.txt"))
             Fm = a(0) : Fy = a(1)
         Catch ex As Exception
         End Try
@@ -388,13 +388,13 @@ Public Module FEM3VRGlobal
 
     ''' <summary>画面の設定（Kscreen）を保存</summary>
     Public Sub OptFileOut()
-        System.IO.File.WriteAllText(SetFileName("FEM3VROpt.txt"), CStr(Kscreen))
+        System.IO.File.WriteAllText(SettingFilePath("FEM3VROpt.txt"), CStr(Kscreen))
     End Sub
 
     ''' <summary>画面の設定（Kscreen）を読む（なければ標準のまま）</summary>
     Public Sub OptFileIn()
         Try
-            Kscreen = CInt(System.IO.File.ReadAllText(SetFileName("FEM3VROpt.txt")))
+            Kscreen = CInt(System.IO.File.ReadAllText(SettingFilePath("FEM3VROpt.txt")))
         Catch ex As Exception
         End Try
     End Sub

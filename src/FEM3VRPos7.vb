@@ -353,8 +353,8 @@ Public Class FEM3VRPos7
 
 
             'データグラフ作成へ
-            Dim FEM3VRForm8 As New FEM3VRPos8
-            FEM3VRForm8.Show()
+            Dim FEM3VRPos8Dlg As New FEM3VRPos8
+            FEM3VRPos8Dlg.Show()
 
         End If
 

@@ -234,10 +234,10 @@ Public Class FEM3VRPos8
     End Sub
 
     Private Sub Button2_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button2.Click
-        Dim Fs As FEM3VRPos7
+        Dim FEM3VRPos7Dlg As FEM3VRPos7
         '*****  前画面に戻る
-        Fs = New FEM3VRPos7
-        Fs.Show()
+        FEM3VRPos7Dlg = New FEM3VRPos7
+        FEM3VRPos7Dlg.Show()
         Me.Close()
     End Sub
 

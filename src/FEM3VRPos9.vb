@@ -36,7 +36,7 @@ Public Class FEM3VRPos9
         Dim sr As System.IO.StreamReader
         Dim sx() As String
         Dim ix, knum, kcal, kt, np, kp, kz, ksh As Integer
-        Dim xa, tx, ty, tz As Single
+        Dim xa, xb, ya, yb As Single
         sr = New System.IO.StreamReader(fxx)
 
         Select Case KindElem
@@ -101,20 +101,20 @@ Public Class FEM3VRPos9
                 PerspecCalc(KE1, KE2, RlenScreen, Xview2, Yview2, Zview2, _
                           Xscreen2, Yscreen2)
                 'スクリーン上の座標最大値
-                AxisCheckS(KE1, KE2, xa, tx, ty, tz, Xscreen2, Yscreen2)
+                AxisCheckS(KE1, KE2, xa, xb, ya, yb, Xscreen2, Yscreen2)
                 ' kz = 0 marks the first frame read, which seeds the bounds. Later frames only
                 ' widen them.
                 If kz = 0 Then
                     xamin = xa
-                    xamax = tx
-                    yamin = ty
-                    yamax = tz
+                    xamax = xb
+                    yamin = ya
+                    yamax = yb
                     kz = 1
                 Else
                     If xa < xamin Then xamin = xa
-                    If tx > xamax Then xamax = tx
-                    If ty < yamin Then yamin = ty
-                    If tz > yamax Then yamax = tz
+                    If xb > xamax Then xamax = xb
+                    If ya < yamin Then yamin = ya
+                    If yb > yamax Then yamax = yb
                 End If
             End If
         Next kcal

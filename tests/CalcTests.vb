@@ -23,7 +23,7 @@ Public Class CalcTests
         Public Function Write(ByVal name As String) As String
             Dim s As New List(Of String) From {"＜＜3D構造データ＞＞", name, "要素の種類,0", "＜節点データ＞", "節点数,20", "節点番号、X座標、Y座標、Z座標"}
             For k = 0 To 19
-                s.Add($"{k + 1}, {(Corner(k, 0) + 1) / 2}, {(Corner(k, 1) + 1) / 2}, {(Corner(k, 2) + 1) / 2}")
+                s.Add($"{k + 1}, {(LocalCoord(k, 0) + 1) / 2}, {(LocalCoord(k, 1) + 1) / 2}, {(LocalCoord(k, 2) + 1) / 2}")
             Next
             s.AddRange({"＜要素データ＞", "要素数,1", "要素番号、材料番号、節点番号1～20", "1, 1, " & String.Join(", ", Enumerable.Range(1, 20)), "END"})
             Directory.CreateDirectory(WorkDir)
@@ -281,7 +281,7 @@ Public Class CalcTests
         Dim nodes As String = ""
         For e = 1 To 2
             For k = 0 To 19
-                s.Add($"{If(e = 1, 21 + k, If(k = 19, 1, k + 2))}, {(Corner(k, 0) + 1) / 2}, {(Corner(k, 1) + 1) / 2 + 2 * (e - 1)}, {(Corner(k, 2) + 1) / 2}")
+                s.Add($"{If(e = 1, 21 + k, If(k = 19, 1, k + 2))}, {(LocalCoord(k, 0) + 1) / 2}, {(LocalCoord(k, 1) + 1) / 2 + 2 * (e - 1)}, {(LocalCoord(k, 2) + 1) / 2}")
             Next
         Next
         s.AddRange({"＜要素データ＞", "要素数,2", "要素番号、材料番号、節点番号1～20",
@@ -307,7 +307,7 @@ Public Class CalcTests
         Npoint = 20 : Nelem = 1 : KindElem = 0
         ReDim NNelem(1, 20), NumMat(1), Xdata(20), Ydata(20), Zdata(20), DataMat(1, 3)
         For k = 1 To 20
-            NNelem(1, k) = k : Xdata(k) = Corner(k - 1, 0) + 1 : Ydata(k) = (Corner(k - 1, 1) + 1) / 2 : Zdata(k) = (Corner(k - 1, 2) + 1) / 2
+            NNelem(1, k) = k : Xdata(k) = LocalCoord(k - 1, 0) + 1 : Ydata(k) = (LocalCoord(k - 1, 1) + 1) / 2 : Zdata(k) = (LocalCoord(k - 1, 2) + 1) / 2
             XE(k) = Xdata(k) : YE(k) = Ydata(k) : ZE(k) = Zdata(k)
         Next
         For Each p In {New Double() {0.3, -0.7, 0.1}, New Double() {-1, 1, -1}, New Double() {0, 0.5, 1}}
@@ -324,7 +324,7 @@ Public Class CalcTests
             Assert.Equal(p(0) + 1, XG(5), 10)
         Next
         For j = 1 To 20
-            ShapeFunc(1, Corner(j - 1, 0), Corner(j - 1, 1), Corner(j - 1, 2))
+            ShapeFunc(1, LocalCoord(j - 1, 0), LocalCoord(j - 1, 1), LocalCoord(j - 1, 2))
             For k = 1 To 20
                 Assert.Equal(If(j = k, 1.0, 0.0), Shape(k), 12)
             Next
@@ -339,7 +339,7 @@ Public Class CalcTests
                 rs += tr(kc, kk) : v += tr(kc, kk) * f(g((kk - 1) \ 9), g(((kk - 1) \ 3) Mod 3), g((kk - 1) Mod 3))
             Next
             Assert.Equal(1, rs, 5)
-            Assert.Equal(f(Corner(kc - 1, 0), Corner(kc - 1, 1), Corner(kc - 1, 2)), v, 4)
+            Assert.Equal(f(LocalCoord(kc - 1, 0), LocalCoord(kc - 1, 1), LocalCoord(kc - 1, 2)), v, 4)
         Next
 
         Dim nf(8), ndir As Integer, ph(3), vn(3), vx(3), vy(3), vz(3) As Single

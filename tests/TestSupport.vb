@@ -3,7 +3,7 @@ Public Module TestSupport
     Public ReadOnly Examples As String = Path.GetFullPath(Path.Combine(AppContext.BaseDirectory, "../../../../examples"))
 
     '20節点要素の局所節点1～20の自然座標（ξ,η,ζ）
-    Public ReadOnly Corner(,) As Integer = {
+    Public ReadOnly LocalCoord(,) As Integer = {
         {-1, -1, -1}, {1, -1, -1}, {1, 1, -1}, {-1, 1, -1}, {-1, -1, 1}, {1, -1, 1}, {1, 1, 1}, {-1, 1, 1},
         {0, -1, -1}, {1, 0, -1}, {0, 1, -1}, {-1, 0, -1}, {0, -1, 1}, {1, 0, 1}, {0, 1, 1}, {-1, 0, 1},
         {-1, -1, 0}, {1, -1, 0}, {1, 1, 0}, {-1, 1, 0}}

@@ -20,13 +20,13 @@ Public Class ViewTests
         For ne = 1 To n
             NumMat(ne) = 1
             For k = 1 To 20
-                s = (2 * ne - 1 + Corner(k - 1, 0)) & "," & Corner(k - 1, 1) & "," & Corner(k - 1, 2)
+                s = (2 * ne - 1 + LocalCoord(k - 1, 0)) & "," & LocalCoord(k - 1, 1) & "," & LocalCoord(k - 1, 2)
                 If Not num.ContainsKey(s) Then
                     Npoint += 1
                     num.Add(s, Npoint)
-                    Xdata(Npoint) = (2 * ne - 1 + Corner(k - 1, 0)) / 2.0! - n / 2.0!
-                    Ydata(Npoint) = Corner(k - 1, 1) / 2.0!
-                    Zdata(Npoint) = Corner(k - 1, 2) / 2.0!
+                    Xdata(Npoint) = (2 * ne - 1 + LocalCoord(k - 1, 0)) / 2.0! - n / 2.0!
+                    Ydata(Npoint) = LocalCoord(k - 1, 1) / 2.0!
+                    Zdata(Npoint) = LocalCoord(k - 1, 2) / 2.0!
                 End If
                 NNelem(ne, k) = num(s)
             Next k
