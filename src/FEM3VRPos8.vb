@@ -1,15 +1,10 @@
 Option Strict Off
 Option Explicit On
-Imports System
 Imports System.IO
-Imports Microsoft.VisualBasic
-Imports Microsoft.VisualBasic.FileIO
 
 
 Public Class FEM3VRPos8
     Inherits System.Windows.Forms.Form
-
-#Region " Windows フォーム デザイナで生成されたコード "
 
     Private Sub GDataMake2U()
 
@@ -269,8 +264,6 @@ Public Class FEM3VRPos8
         Me.DataGrid1.DataSource = Dtx
 
     End Sub
-
-#End Region
 
 
 End Class

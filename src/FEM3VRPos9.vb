@@ -1,9 +1,6 @@
 Option Strict Off
 Option Explicit On
 
-Imports System.Runtime.InteropServices
-Imports System.Object
-
 ''' <summary>
 ''' Plays back stored vibration displacements on a perspective view of the mesh. It supports zoom,
 ''' rotation and JPEG export of each frame.

@@ -41,7 +41,7 @@ Public Class PostTests
 
     <Fact>
     Public Sub GraphOfOneNodeHasARowPerStep()
-        '出力間隔の外にある最終ステップも1行（beam-time は商 29.999998、beam-time11 は 60/11 で進捗バーが 100 を超えていた）
+        '出力間隔の外にある最終ステップも1行（beam-time は商 29.999998、beam-time11 は 60/11 で進捗バーも 100 を超えない）
         For Each n In fx.Names
             Dim r As String() = File.ReadAllLines(fx.Rep(n))
             Dim g As String = Path.Combine(fx.Dir, n & "-1.txt")
